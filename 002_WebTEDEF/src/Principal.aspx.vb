@@ -1,0 +1,13 @@
+Public Class Principal1
+    Inherits System.Web.UI.Page
+
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        If Session("nidusuario") = "" Or Session("nidusuario") = vbNull Then
+            Response.Redirect("~/Login/Login.aspx")
+        End If
+    End Sub
+
+    Protected Sub btnTempo_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    End Sub
+End Class
