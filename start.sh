@@ -20,7 +20,8 @@ fi
 mkdir -p "$run/nginx"
 "$root/stubs/db/start.sh"
 
-# The folders that the loading code works in, under the web root.
+# The folders that the loading code works in, under the web root, emptied with the database.
+rm -rf "$web/Archivos_Tedef" "$web/TmpFiles"
 for d in Por_Procesar Comprimidos Descomprimidos Errores Log; do
     mkdir -p "$web/Archivos_Tedef/$d"
 done

@@ -2,8 +2,7 @@ Option Explicit On
 
 Imports System.IO
 Imports System.Collections.Generic
-Imports System.IO.FileInfo
-Imports Ionic.Utils.Zip
+Imports Ionic.Zip
 
 ''' <summary>
 ''' Loads zip lots from &lt;s_ruta_lotes&gt;\Comprimidos. It checks that the required text files are
@@ -595,7 +594,7 @@ Public Class Inserta
                     ' This first extraction, with overwrite on, fills Descomprimidos, which the
                     ' validators read below. Files from earlier lots with the same names are
                     ' replaced.
-                    zip.ExtractAll(sOutPath, True)
+                    zip.ExtractAll(sOutPath, ExtractExistingFileAction.OverwriteSilently)
 
                     bValidaDFAC = False : bValidaDATE = False : bValidaDFAR = False : bValidaDDIA = False : bValidaDSER = False : bValidaDDEN = False
                     bNombreDFAC = False : bNombreDATE = False : bNombreDFAR = False : bNombreDDIA = False : bNombreDSER = False : bNombreDDEN = False

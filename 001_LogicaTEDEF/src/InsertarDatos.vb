@@ -1295,7 +1295,6 @@ Public Class InsertarDatos
 
     Public Function sp_tedef_stro(ByVal C_NRO_DOC_AUTORI_PRESTA As String, ByVal csInformix As String) As String
 
-        Dim cnAX As New OleDb.OleDbConnection()
         Dim salida_SP As String
         Dim f_log As New System.IO.StreamWriter(pathLog & "\sp_tedef_stro.txt", True)
 

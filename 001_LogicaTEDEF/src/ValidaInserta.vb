@@ -1,6 +1,6 @@
 Imports System.Text
 Imports System.Data.OracleClient
-Imports Ionic.Utils.Zip
+Imports Ionic.Zip
 Public Class ValidaInserta
 
 
@@ -458,10 +458,10 @@ Public Class ValidaInserta
 
                     Dim s_ruta_descomprimidos As String = (rutaLote & "\Descomprimidos")
                     ' The check must run before ExtractAll, because ExtractAll writes every entry.
-                    ' The True argument overwrites files an earlier lot left in Descomprimidos
+                    ' OverwriteSilently replaces files an earlier lot left in Descomprimidos
                     ' under the same names.
                     validarEntradasZip(o_zipfile, s_ruta_descomprimidos)
-                    o_zipfile.ExtractAll(s_ruta_descomprimidos, True)
+                    o_zipfile.ExtractAll(s_ruta_descomprimidos, ExtractExistingFileAction.OverwriteSilently)
 
                     Dim bTramasCorrectas As Boolean = True
                     Dim bExisteArchivoDFAC As Boolean = False
@@ -507,7 +507,7 @@ Public Class ValidaInserta
                         bExisteArchivoDATE = True
                     Else
                         bTramasCorrectas = False
-                        Me.EstructuraError(n_ruc, n_sede, "NO EXISTE TRAMA Detalle Factura (DFAC TXT). RUC:" & n_ruc & ";Sede:" & n_sede & ";Lote:" & n_lote, "141", tError)
+                        Me.EstructuraError(n_ruc, n_sede, "NO EXISTE TRAMA Detalle Factura (DATE TXT). RUC:" & n_ruc & ";Sede:" & n_sede & ";Lote:" & n_lote, "141", tError)
                         _sw.WriteLine("NO EXISTE TRAMA Detalle Factura (DATE TXT).")
                     End If
 
@@ -515,7 +515,7 @@ Public Class ValidaInserta
                         bExisteArchivoDFAR = True
                     Else
                         bTramasCorrectas = False
-                        Me.EstructuraError(n_ruc, n_sede, "NO EXISTE TRAMA Productos de Farmacia (DFAC TXT). RUC:" & n_ruc & ";Sede:" & n_sede & ";Lote:" & n_lote, "142", tError)
+                        Me.EstructuraError(n_ruc, n_sede, "NO EXISTE TRAMA Productos de Farmacia (DFAR TXT). RUC:" & n_ruc & ";Sede:" & n_sede & ";Lote:" & n_lote, "142", tError)
                         _sw.WriteLine("NO EXISTE TRAMA Productos de Farmacia (DFAR TXT)")
                     End If
 
@@ -563,7 +563,7 @@ Public Class ValidaInserta
                         bCorrectoNombreDFAR = True
                     Else
                         bTramasCorrectas = False
-                        Me.EstructuraError(n_ruc, n_sede, "LA TRAMA Detalle Factura NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DATE TXT). RUC:" & n_ruc & ";Sede:" & n_sede & ";Lote:" & n_lote, "147", tError)
+                        Me.EstructuraError(n_ruc, n_sede, "LA TRAMA Productos de farmacia NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DFAR TXT). RUC:" & n_ruc & ";Sede:" & n_sede & ";Lote:" & n_lote, "147", tError)
                         _sw.WriteLine("LA TRAMA Productos de farmacia NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DFAR TXT)")
                     End If
 

@@ -18,7 +18,7 @@ Partial Public Class CargarLoteFactura
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If Session("nidusuario") Is Nothing OrElse Session("nidusuario").ToString.Trim = "" Then
-            Response.Redirect("~/Login.aspx", False)
+            Response.Redirect("~/Login/Login.aspx", False)
         End If
 
         Dim s_conn As String = ConfigurationManager.ConnectionStrings("Oracle").ConnectionString

@@ -31,6 +31,51 @@ Public Class Navegador
         Return Guardar(cliente.PostAsync(Direccion, New FormUrlEncodedContent(datos)).Result)
     End Function
 
+    ''' <summary>
+    ''' Posts the form with a file, as a multipart post.
+    ''' </summary>
+    Public Function EnviarArchivo(ByVal campos As Dictionary(Of String, String), ByVal campoArchivo As String, ByVal nombre As String, ByVal datos As Byte()) As HttpResponseMessage
+        Dim contenido As New MultipartFormDataContent
+        Dim todos As Dictionary(Of String, String) = CamposOcultos()
+        For Each c In campos
+            todos(c.Key) = c.Value
+        Next
+        For Each c In todos
+            contenido.Add(New StringContent(c.Value), c.Key)
+        Next
+        contenido.Add(New ByteArrayContent(datos), campoArchivo, nombre)
+        Return Guardar(cliente.PostAsync(Direccion, contenido).Result)
+    End Function
+
+    ''' <summary>
+    ''' The value of a text box of the page last opened.
+    ''' </summary>
+    Public Function Caja(ByVal nombre As String) As String
+        Dim m As Match = Regex.Match(Html, "<input[^>]*name=""" & Regex.Escape(nombre) & """[^>]*>")
+        Dim v As Match = Regex.Match(m.Value, "value=""([^""]*)""")
+        Return If(v.Success, WebUtility.HtmlDecode(v.Groups(1).Value), "")
+    End Function
+
+    ''' <summary>
+    ''' On Procesos/CargarLoteFactura.aspx: chooses a ramo (the list posts back on change).
+    ''' </summary>
+    Public Function ElegirRamo(ByVal ramo As String) As HttpResponseMessage
+        Return Enviar(New Dictionary(Of String, String) From {{"__EVENTTARGET", "ctl00$cphPrincipal$cboRamo"}, {"ctl00$cphPrincipal$cboRamo", ramo}})
+    End Function
+
+    ''' <summary>
+    ''' Opens Procesos/CargarLoteFactura.aspx, chooses the ramo unless it is the first one (23), and
+    ''' uploads the lot through fileLote and imgCarLot.
+    ''' </summary>
+    Public Function SubirLote(ByVal nombre As String, ByVal datos As Byte(), Optional ByVal ramo As String = "23") As HttpResponseMessage
+        Abrir("/Procesos/CargarLoteFactura.aspx")
+        If ramo <> "23" Then ElegirRamo(ramo)
+        Return EnviarArchivo(New Dictionary(Of String, String) From {
+            {"ctl00$cphPrincipal$cboRamo", ramo}, {"ctl00$cphPrincipal$txtSeccion", Caja("ctl00$cphPrincipal$txtSeccion")},
+            {"ctl00$cphPrincipal$imgCarLot.x", "5"}, {"ctl00$cphPrincipal$imgCarLot.y", "5"}},
+            "ctl00$cphPrincipal$fileLote", nombre, datos)
+    End Function
+
     Public Function Ingresar(ByVal ruc As String, ByVal clave As String) As HttpResponseMessage
         Abrir("/Login/Login.aspx")
         Return Enviar(New Dictionary(Of String, String) From {{"txtUsuario", ruc}, {"txtClave", clave}, {"btnAceptar", "Aceptar"}})
