@@ -443,10 +443,147 @@ CREATE TABLE mt_web_errores_validacion (
     vdescripcion    varchar NOT NULL
 );
 
+-- Payment document types.
+CREATE TABLE tipodocumento (
+    idnrodoc           varchar(2) PRIMARY KEY,
+    descripcion        varchar(60) NOT NULL
+);
+
+CREATE PROCEDURE actualizafactura(v_i_nro_estado integer, v_c_observacion varchar, v_c_nro_tipo_lote varchar,
+        v_c_nro_lote varchar, v_c_nro_ruc_presta_servi varchar, v_c_nro_sede_presta_servi varchar,
+        v_c_nro_tip_docpago varchar, v_c_nro_doc_pago varchar)
+    LANGUAGE sql AS $$
+    UPDATE cot_tedef_factura SET i_nro_estado = v_i_nro_estado, c_observacion = v_c_observacion
+    WHERE c_nro_tipo_lote = v_c_nro_tipo_lote AND c_nro_lote = v_c_nro_lote
+      AND c_nro_ruc_presta_servi = v_c_nro_ruc_presta_servi AND c_nro_sede_presta_servi = v_c_nro_sede_presta_servi
+      AND c_nro_tip_docpago = v_c_nro_tip_docpago AND c_nro_doc_pago = v_c_nro_doc_pago
+$$;
+
+CREATE PROCEDURE insertamecanismopagofactura(pc_nro_ruc_presta_servi varchar, pc_nro_sede_presta_servi varchar,
+        pc_nro_tip_docpago varchar, pc_nro_doc_pago varchar, pc_nro_mecapago varchar)
+    LANGUAGE sql AS $$
+    UPDATE cot_tedef_factura SET c_nro_mecapago = pc_nro_mecapago
+    WHERE c_nro_ruc_presta_servi = pc_nro_ruc_presta_servi AND c_nro_sede_presta_servi = pc_nro_sede_presta_servi
+      AND c_nro_tip_docpago = pc_nro_tip_docpago AND c_nro_doc_pago = pc_nro_doc_pago
+$$;
+
+CREATE PROCEDURE getseccion(ic_nro_ruc_presta_servi varchar, ic_nro_sede_presta_servi varchar,
+        ic_nro_tip_docpago varchar, ic_nro_doc_pago varchar, OUT pseccion integer)
+    LANGUAGE plpgsql AS $$
+BEGIN
+    SELECT seccion::integer INTO pseccion FROM detalle_factura
+    WHERE c_nro_ruc_presta_servi = ic_nro_ruc_presta_servi AND c_nro_sede_presta_servi = ic_nro_sede_presta_servi
+      AND c_nro_tip_docpago = ic_nro_tip_docpago AND c_nro_doc_pago = ic_nro_doc_pago AND seccion IS NOT NULL
+    ORDER BY i_nro_correla_presta LIMIT 1;
+END $$;
+
+CREATE PROCEDURE vexiste_error(xc_nro_ruc_presta_servi varchar, xc_nro_sede_presta_servi varchar,
+        xc_nro_tip_docpago varchar, xidfactura varchar, xidprestacion integer, xidatencion integer,
+        OUT xsalida integer)
+    LANGUAGE plpgsql AS $$
+BEGIN
+    SELECT count(*) INTO xsalida FROM tedef_errores
+    WHERE c_nro_ruc_presta_servi = xc_nro_ruc_presta_servi AND c_nro_sede_presta_servi = xc_nro_sede_presta_servi
+      AND c_nro_tip_docpago = xc_nro_tip_docpago AND idfactura = xidfactura
+      AND c_nro_corre_presta = xidprestacion AND c_nro_corre_ate = xidatencion;
+END $$;
+
+-- The folders registered for the lots.
+CREATE TABLE rutas (
+    idruta             serial PRIMARY KEY,
+    descripcion        varchar NOT NULL,
+    carpeta            varchar NOT NULL
+);
+
+CREATE PROCEDURE inserta_ruta(v_descripcion varchar, v_carpeta varchar, OUT v_salida integer)
+    LANGUAGE plpgsql AS $$
+BEGIN
+    INSERT INTO rutas (descripcion, carpeta) VALUES (v_descripcion, v_carpeta) RETURNING idruta INTO v_salida;
+END $$;
+
+CREATE TABLE servicios_odontologicos (
+    c_nro_ruc_presta_servi varchar NOT NULL, c_nro_sede_presta_servi varchar NOT NULL,
+    c_nro_tip_docpago varchar NOT NULL, c_nro_doc_pago varchar NOT NULL, c_nro_correla_aten smallint,
+    c_nro_correla_serproc_aten varchar, c_cod_pieza_dent varchar, c_cod_super_denta varchar,
+    c_nro_recep_eps varchar
+);
+
+CREATE PROCEDURE insertaservicioodontologico(c_nro_ruc_presta_servi varchar, c_nro_sede_presta_servi varchar,
+        c_nro_tip_docpago varchar, c_nro_doc_pago varchar, c_nro_correla_aten smallint,
+        c_nro_correla_serproc_aten varchar, c_cod_pieza_dent varchar, c_cod_super_denta varchar,
+        c_nro_recep_eps varchar)
+    LANGUAGE sql AS $$
+    INSERT INTO servicios_odontologicos VALUES (c_nro_ruc_presta_servi, c_nro_sede_presta_servi,
+        c_nro_tip_docpago, c_nro_doc_pago, c_nro_correla_aten, c_nro_correla_serproc_aten, c_cod_pieza_dent,
+        c_cod_super_denta, c_nro_recep_eps)
+$$;
+
+-- The supplier-document checks (ValidaDRALARIA): 0 valid, 1 not.
+CREATE PROCEDURE prueba(OUT xruc varchar)
+    LANGUAGE plpgsql AS $$
+BEGIN
+    SELECT ruc INTO xruc FROM clinica ORDER BY idclinica LIMIT 1;
+END $$;
+
+CREATE PROCEDURE btsprcvalcor001(xpcompania integer, xpcorrentista varchar, OUT xpmensaje integer)
+    LANGUAGE plpgsql AS $$
+BEGIN
+    xpmensaje := CASE WHEN EXISTS (SELECT 1 FROM clinica WHERE ruc = xpcorrentista) THEN 0 ELSE 1 END;
+END $$;
+
+CREATE PROCEDURE btsprcvalfec001(xpcompania integer, xptpo_dcmnto varchar, xpcorrentista varchar,
+        vpfcha_emision date, vpfcha_rcpcion date, vpfcha_trmte date, vpfcha_vncmnto date,
+        vpfcha_atrzcion date, OUT xpmenaje varchar)
+    LANGUAGE plpgsql AS $$
+BEGIN
+    xpmenaje := CASE WHEN vpfcha_emision <= vpfcha_rcpcion AND vpfcha_rcpcion <= vpfcha_trmte
+                      AND vpfcha_emision <= vpfcha_vncmnto THEN '0' ELSE '1' END;
+END $$;
+
+CREATE PROCEDURE btsprcvalmon001(xpvlor_cmpra numeric, xpigv numeric, xpttal_dcmnto numeric, OUT xpmensaje varchar)
+    LANGUAGE plpgsql AS $$
+BEGIN
+    xpmensaje := CASE WHEN round(xpvlor_cmpra + xpigv, 2) = round(xpttal_dcmnto, 2) THEN '0' ELSE '1' END;
+END $$;
+
+CREATE PROCEDURE btsprcdocdup001(xpcompania integer, xpcdgo_crrntsta varchar, xptpo_dcmnto varchar,
+        xpnmro_srie integer, xpnumero integer, OUT xpmensaje integer)
+    LANGUAGE plpgsql AS $$
+BEGIN
+    xpmensaje := CASE WHEN EXISTS (SELECT 1 FROM intrfaz_coa_tedef WHERE ruc = xpcdgo_crrntsta
+        AND tpo_dcmnto = xptpo_dcmnto AND serie = xpnmro_srie::varchar AND nmro_dcmnto = xpnumero::varchar)
+        THEN 1 ELSE 0 END;
+END $$;
+
+CREATE PROCEDURE btsprccamobl001(xpcompania integer, xpcondicion integer, xpmdldad_pgo varchar, OUT xpmensaje varchar)
+    LANGUAGE plpgsql AS $$
+BEGIN
+    xpmensaje := CASE WHEN trim(coalesce(xpmdldad_pgo, '')) <> '' THEN '0' ELSE '1' END;
+END $$;
+
+CREATE PROCEDURE btsprccavalnc001(xpcompania integer, xpcdgo_crrntsta varchar, xptpo_dcmnto varchar,
+        xpnmro_srie integer, xpnumero integer, OUT xpmensaje integer)
+    LANGUAGE plpgsql AS $$
+BEGIN
+    xpmensaje := CASE WHEN EXISTS (SELECT 1 FROM intrfaz_coa_tedef WHERE ruc = xpcdgo_crrntsta
+        AND tpo_dcmnto = xptpo_dcmnto AND serie = xpnmro_srie::varchar AND nmro_dcmnto = xpnumero::varchar)
+        THEN 0 ELSE 1 END;
+END $$;
+
 -- Seed data.
 INSERT INTO clinica (ruc, idclinica, nombreclinica, clave, cod_proveedor_lp, vsucursal, trabaja_trama_9) VALUES
     ('20100000001', 1, 'Clinica San Borja', 'clave123', 700101, '1', 0),
     ('20100000002', 2, 'Clinica Miraflores', 'miraflores', 700202, '2', 1);
+
+INSERT INTO tipodocumento (idnrodoc, descripcion) VALUES
+    ('01', 'Factura'),
+    ('02', 'Recibo por Honorarios'),
+    ('03', 'Boleta de Venta'),
+    ('04', 'Liquidacion de Compra'),
+    ('05', 'Ticket'),
+    ('06', 'Nota de Credito'),
+    ('07', 'Nota de Debito'),
+    ('08', 'Otros');
 
 INSERT INTO cie10 (cod_diagnostico, descripcion) VALUES
     ('A09', 'Diarrea y gastroenteritis de presunto origen infeccioso'),
