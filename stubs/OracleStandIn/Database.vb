@@ -39,7 +39,7 @@ Namespace Microsoft.Practices.EnterpriseLibrary.Data
         End Sub
 
         Public Sub AddOutParameter(ByVal command As OracleCommand, ByVal name As String, ByVal dbType As DbType, ByVal size As Integer)
-            command.Parameters.Add(New OracleParameter With {.ParameterName = name, .DbType = dbType, .Size = size, .Direction = ParameterDirection.Output, .Value = DBNull.Value})
+            command.Parameters.Add(New OracleParameter With {.ParameterName = name, .DbType = dbType, .Direction = ParameterDirection.Output, .Value = DBNull.Value})
         End Sub
 
         Public Function GetParameterValue(ByVal command As OracleCommand, ByVal name As String) As Object

@@ -8,7 +8,6 @@ Namespace System.Data.OracleClient
         Public Property ParameterName As String
         Public Property DbType As DbType
         Public Property Direction As ParameterDirection = ParameterDirection.Input
-        Public Property Size As Integer
         Public Property Value As Object
     End Class
 
@@ -19,8 +18,6 @@ Namespace System.Data.OracleClient
     End Class
 
     Public Class OracleConnection
-        Implements IDisposable
-
         Friend Conexion As NpgsqlConnection
 
         Public Sub New()
@@ -52,10 +49,6 @@ Namespace System.Data.OracleClient
         Public Function BeginTransaction() As OracleTransaction
             Return New OracleTransaction(Me, Conexion.BeginTransaction())
         End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Close()
-        End Sub
     End Class
 
     Public Class OracleTransaction
