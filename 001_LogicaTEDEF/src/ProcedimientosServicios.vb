@@ -1,7 +1,3 @@
-Imports Microsoft.Practices.EnterpriseLibrary.Data
-Imports Microsoft.Practices.EnterpriseLibrary.Data.Oracle
-Imports System.Data.OracleClient
-
 ''' <summary>
 ''' Validates the fixed-width service and procedure lines of a batch file (DSER, 227 characters) one
 ''' at a time and keeps the results in two in-memory tables: TProcedimientos for accepted lines and
@@ -18,7 +14,10 @@ Public Class ProcedimientosServicios
     Private ArrErrDato As New ArrayList
     Private oLiq As Liquidaciones
     Private pathLog As String
-    Private db As Database = Nothing
+    ''' <summary>
+    ''' Looks diagnosis codes up with VEXISTE_DIAGNOSTICO, as for the pharmacy file.
+    ''' </summary>
+    Private oDiagnosticos As ProductosFarmacia
 
     ''' <summary>
     ''' Whether the clinic works with trama 9; it goes into n9Digitos of each error row, 1 or 0.
@@ -66,7 +65,7 @@ Public Class ProcedimientosServicios
     Sub New(ByVal connectionString As String, ByVal pathLog As String)
         Me.pathLog = pathLog
         Try
-            db = New OracleDatabase(connectionString)
+            oDiagnosticos = New ProductosFarmacia(connectionString, pathLog)
             oLiq = New Liquidaciones(connectionString, pathLog)
         Catch ex As Exception
             Dim sw As New System.IO.StreamWriter(pathLog & "\InsertarDatos.txt", True)
@@ -191,31 +190,10 @@ Public Class ProcedimientosServicios
     End Function
 
     ''' <summary>
-    ''' Asks VEXISTE_DIAGNOSTICO whether the trimmed code exists and returns its xsalida output, as
-    ''' ProductosFarmacia does. Failures are logged to ProcedimientosServicios.txt and rethrown.
-    ''' </summary>
-    Function ValidaDiagnostico(ByVal xcod_diagnostico As String, ByVal xsalida As Integer) As Integer
-        Try
-            Dim cm As OracleCommand = db.GetStoredProcCommand("VEXISTE_DIAGNOSTICO")
-            db.AddInParameter(cm, "xcod_diagnostico", DbType.String, Trim(xcod_diagnostico))
-            db.AddOutParameter(cm, "xsalida", DbType.Int32, xsalida)
-            db.ExecuteNonQuery(cm)
-            Dim n As Integer = db.GetParameterValue(cm, "xsalida")
-            Return n
-        Catch ex As Exception
-            Dim sw As New System.IO.StreamWriter(pathLog & "\ProcedimientosServicios.txt", True)
-            sw.WriteLine("ValidaDiagnostico - Error: " & ex.Message)
-            sw.Close()
-            sw = Nothing
-            Throw ex
-        End Try
-    End Function
-
-    ''' <summary>
     ''' The diagnosis is optional: a blank code passes without querying the database.
     ''' </summary>
     Function Diagnostico(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
-        Return Registrar(EnBlanco(Valor) OrElse ValidaDiagnostico(Valor, 0) = 1, "115", iCampo, Valor, "Diagnostico No Valido", "Diagnostico No se encuentra registrado en la tabla Diagnosticos")
+        Return Registrar(EnBlanco(Valor) OrElse oDiagnosticos.ValidaDiagnostico(Valor, 0) = 1, "115", iCampo, Valor, "Diagnostico No Valido", "Diagnostico No se encuentra registrado en la tabla Diagnosticos")
     End Function
 
     Function RucPrestadorComplementario(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
