@@ -6,7 +6,7 @@ Public Class ConsultarLoteFactura
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
-        If (Session("nidusuario") Is Nothing) Or (CStr(Session("nidusuario")).Trim = "") Then
+        If (Session("nidusuario") Is Nothing) OrElse (CStr(Session("nidusuario")).Trim = "") Then
             Response.Redirect("~/Login/Login.aspx", False)
             Exit Sub
         End If

@@ -115,11 +115,4 @@ Public Class CargaLoteTests
             Valor("insert into ramo_seccion values (66, @p0)", seccion)
         End Try
     End Sub
-
-    <Fact>
-    Public Sub LaPaginaDeCargaSinSesionLlevaAlIngreso()
-        Dim r = New Navegador(False).Abrir("/Procesos/CargarLoteFactura.aspx")
-        Assert.Equal(HttpStatusCode.Found, r.StatusCode)
-        Assert.Equal("/Login/Login.aspx", r.Headers.Location.OriginalString)
-    End Sub
 End Class

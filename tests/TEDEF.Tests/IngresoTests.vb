@@ -41,10 +41,12 @@ Public Class IngresoTests
     End Sub
 
     <Fact>
-    Public Sub LaPaginaPrincipalSinSesionLlevaAlIngreso()
-        Dim r = New Navegador(False).Abrir("/Login/Principal.aspx")
-        Assert.Equal(HttpStatusCode.Found, r.StatusCode)
-        Assert.Equal("/Login/Login.aspx", r.Headers.Location.OriginalString)
+    Public Sub LasPaginasGuardadasSinSesionLlevanAlIngreso()
+        For Each pagina In {"/Login/Principal.aspx", "/Procesos/CargarLoteFactura.aspx", "/Procesos/ConsultarLoteFactura.aspx"}
+            Dim r = New Navegador(False).Abrir(pagina)
+            Assert.Equal(HttpStatusCode.Found, r.StatusCode)
+            Assert.Equal("/Login/Login.aspx", r.Headers.Location.OriginalString)
+        Next
     End Sub
 
     <Fact>
