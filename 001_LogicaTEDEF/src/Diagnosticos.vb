@@ -192,7 +192,7 @@ Public Class Diagnosticos
                     Next
                 End If
             End If
-            If contador = 0 Then
+            If contador = 0 And Len(Valor) = 11 Then
                 resultado = True
                 pRucFactura = Valor
             Else
@@ -225,7 +225,7 @@ Public Class Diagnosticos
                 End If
             Next
         End If
-        If contador > 0 Then
+        If contador > 0 Or Len(Valor) <> 5 Then
             resultado = False
             pSedeFactura = Valor
             pDESCRIPCION = "Diagnosticos = Sede del Facturador no Valido"
@@ -284,7 +284,7 @@ Public Class Diagnosticos
                 End If
             Next
         End If
-        If contador > 0 Then
+        If contador > 0 Or Not EsNumeroDocPago(Valor) Then
             resultado = False
             pDocPago = Valor
             pDESCRIPCION = "Diagnosticos = Número Documento Pago No Valido"
@@ -295,10 +295,9 @@ Public Class Diagnosticos
         Else
             resultado = True
             ' Example: "001-0001234" gives serie "1" and correlativo "1234", so pDocPago becomes
-            ' "1-1234". The series must fit a Short (at most 32767) or Short.Parse throws, which
-            ' ValidarDiagnostico logs and rethrows.
+            ' "1-1234".
             x = InStr(Valor, "-")   'Devuelve la primera posicion de la cadena buscada
-            serie = CStr((Short.Parse(Mid(Valor, 1, x - 1))))
+            serie = CStr((Long.Parse(Mid(Valor, 1, x - 1))))
             correlativo = CStr(Int32.Parse(Mid(Valor, x + 1)))
             pDocPago = serie & "-" & correlativo
         End If
@@ -320,7 +319,7 @@ Public Class Diagnosticos
                 cRes = True
             End If
         Next
-        If contador > 0 And cRes = False Then
+        If contador > 0 Or cRes = False Then
             resultado = False
             pCorreAtencion = Valor
             pDESCRIPCION = "Diagnosticos = Número Correlativo de Atención no Valido"
@@ -472,9 +471,9 @@ Public Class Diagnosticos
                 For i = 0 To ArrErr.Count - 1
                     ' IDERROR is the 1-based position of the error within this line. Every row of
                     ' the line gets the description set by the last failing check, and each row's
-                    ' own error code goes into the OBSERVACIONES argument. CInt turns an attention
-                    ' number such as "00012" into 12.
-                    EstructuraError(i + 1, pRucFactura, pSedeFactura, pTipoDocPago, pDocPago.ToString, Format(Now(), "dd/MM/yyyy HH:mm:ss"), pDESCRIPCION, ArrErr(i).ToString, CInt(pCorreAtencion), 0, linea, 0, iFila, ArrErrCampo(i), ArrErrDato(i))
+                    ' own error code goes into the OBSERVACIONES argument. Val turns an attention
+                    ' number such as "00012" into 12, and one that is blank or not a number into 0.
+                    EstructuraError(i + 1, pRucFactura, pSedeFactura, pTipoDocPago, pDocPago.ToString, Format(Now(), "dd/MM/yyyy HH:mm:ss"), pDESCRIPCION, ArrErr(i).ToString, CInt(Val(pCorreAtencion)), 0, linea, 0, iFila, ArrErrCampo(i), ArrErrDato(i))
                 Next i
                 pValidaDiagnostico = 0
                 ' ContadorError is above zero exactly when the lists have entries, so clearing

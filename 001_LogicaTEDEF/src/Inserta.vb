@@ -483,10 +483,9 @@ Public Class Inserta
 
         ' Leer directorio que contiene los lotes de ZIP;
         Dim StWriter_Log_Lotes As StreamWriter
-        ' The log is opened before the Try so both exits can write to it. The file name is
-        ' appended straight to pathLog with no separator, unlike the per-method logs, which add
-        ' "\".
-        StWriter_Log_Lotes = New StreamWriter(pathLog & "ValidadorTEDEF.txt", True)
+        ' The log is opened before the Try so both exits can write to it, inside pathLog whether
+        ' or not it ends with a separator.
+        StWriter_Log_Lotes = New StreamWriter(Path.Combine(pathLog, "ValidadorTEDEF.txt"), True)
         StWriter_Log_Lotes.WriteLine(Me.get_fecha_hora_actual_Str)
         Try
             If obj_liq Is Nothing Then
@@ -609,13 +608,13 @@ Public Class Inserta
 
                     validarEntradasZip(zip, sOutPath & "\Admin\" & sNombreArchDesCom)
                     zip.ExtractAll(sOutPath & "\Admin\" & sNombreArchDesCom)
-                    ' DFAC, DATE, DFAR, DDIA and DSER are each required. A missing file deletes
-                    ' the Admin copy, records error "01" and marks the zip through setErrores, and
-                    ' writes a line to the lot log.
+                    zip.Dispose()
+                    ' DFAC, DATE, DFAR, DDIA and DSER are each required. A missing file records
+                    ' error "01" and marks the zip through setErrores, and writes a line to the
+                    ' lot log; the Admin copy stays for the checks that follow.
                     If existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DFAC_*.txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "dfac_*.txt") Then
                         bValidaDFAC = True
                     Else
-                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("01", "NO EXISTE TRAMA Factura (DFAC TXT).")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -624,7 +623,6 @@ Public Class Inserta
                     If existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DATE_*.txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "date_*.txt") Then
                         bValidaDATE = True
                     Else
-                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("01", "NO EXISTE TRAMA Detalle Factura (DATE TXT).")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -633,7 +631,6 @@ Public Class Inserta
                     If existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DFAR_*.txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "dfar_*.txt") Then
                         bValidaDFAR = True
                     Else
-                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("01", "NO EXISTE TRAMA Productos de Farmacia (DFAR TXT).")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -642,7 +639,6 @@ Public Class Inserta
                     If existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DDIA_*.txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "ddia_*.txt") Then
                         bValidaDDIA = True
                     Else
-                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("01", "NO EXISTE TRAMA Disgnosticos (DDIA TXT).")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -651,7 +647,6 @@ Public Class Inserta
                     If existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DSER_*.txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "dser_*.txt") Then
                         bValidaDSER = True
                     Else
-                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("01", "NO EXISTE TRAMA Servicios Proced. (DSER TXT).")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -672,7 +667,6 @@ Public Class Inserta
                     If bValidaDFAC = True And (existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DFAC_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "dfac_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt")) Then
                         bNombreDFAC = True
                     Else
-                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("02", "LA TRAMA Factura NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DFAC TXT)")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -682,7 +676,6 @@ Public Class Inserta
                     If bValidaDATE = True And existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DATE_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "date_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Then
                         bNombreDATE = True
                     Else
-                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("02", "LA TRAMA Detalle Factura NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DATE TXT)")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -692,7 +685,6 @@ Public Class Inserta
                     If bValidaDFAR = True And existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DFAR_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "dfar_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Then
                         bNombreDFAR = True
                     Else
-                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("02", "LA TRAMA Productos de farmacia NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DFAR TXT)")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -702,7 +694,6 @@ Public Class Inserta
                     If bValidaDDIA = True And existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DDIA_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "ddia_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Then
                         bNombreDDIA = True
                     Else
-                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("02", "LA TRAMA Diagnosticos NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DDIA TXT)")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -712,7 +703,6 @@ Public Class Inserta
                     If bValidaDSER = True And existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DSER_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "dser_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Then
                         bNombreDSER = True
                     Else
-                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("02", "LA TRAMA Servicios Proced. NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DSER TXT)")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -723,7 +713,6 @@ Public Class Inserta
                         If existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DDEN_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "dden_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Then
                             bNombreDDEN = True
                         Else
-                            Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                             Call err_global.EstructuraError("02", "LA TRAMA Servicios Odontologicos NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DDEN TXT)")
                             TErrores = err_global.ListaErrores
                             Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -784,7 +773,7 @@ Public Class Inserta
                         StWriter_Log_Lotes.WriteLine(" Hubo Errores al Validar DETALLE FACTURA")
                     Else
                         Dim fila As DataRow
-                        TDet.Select("", "C_NRO_TIP_DOCPAGO ASC, C_NRO_DOC_PAGO ASC, I_NRO_CORRELA_PRESTA ASC")
+                        Dim filasOrdenadas As DataRow() = TDet.Select("", "C_NRO_TIP_DOCPAGO ASC, C_NRO_DOC_PAGO ASC, I_NRO_CORRELA_PRESTA ASC")
                         Dim ss_cod_factura As String = ""
                         Dim ss_num_recibo As String = ""
                         Dim i_correla_atencion As Integer
@@ -792,7 +781,7 @@ Public Class Inserta
                         Dim ss_num_autorizacion As String = ""
                         Dim sssMensaje As String = ""
                         Dim sssObservacion As String = ""
-                        For Each fila In TDet.Rows()
+                        For Each fila In filasOrdenadas
                             Dim s_trimC_NRO_RUC_PRESTA_SERVI As String = Trim(fila("C_NRO_RUC_PRESTA_SERVI"))
                             Dim s_trimC_NRO_SEDE_PRESTA_SERVI As String = Trim(fila("C_NRO_SEDE_PRESTA_SERVI"))
                             Dim s_trimC_NRO_TIP_DOCPAGO As String = Trim(fila("C_NRO_TIP_DOCPAGO"))
@@ -808,8 +797,7 @@ Public Class Inserta
                             Dim ss_num_autorizacion_VALIDAR As String = s_trimC_NRO_DOC_AUTORI_PRESTA
                             ' Each detail row is compared with the first row of its voucher, keyed
                             ' by C_NRO_TIP_DOCPAGO and C_NRO_DOC_PAGO. Only adjacent rows are
-                            ' grouped, so the rows of one voucher must be contiguous in TDet. A
-                            ' voucher split into two runs starts a fresh group each time.
+                            ' grouped; the sort puts the rows of one voucher together.
                             If ss_cod_factura <> ss_cod_factura_validar Or ss_num_recibo <> ss_num_recibo_VALIDAR Then
                                 ss_cod_factura = ss_cod_factura_validar
                                 ss_num_recibo = ss_num_recibo_VALIDAR
@@ -1141,7 +1129,8 @@ Public Class Inserta
                         ' File.OpenWrite does not truncate an existing file. If the name built
                         ' from Tiempo already exists, shorter output leaves the old tail in place.
                         stream = System.IO.File.OpenWrite(sDirectorioErrores & sNombreArchDesCom & "_" & strHora & ".txt")
-                        Dim sw As StreamWriter = New StreamWriter(stream, System.Text.Encoding.UTF8)
+                        ' Using closes the writer, and the stream with it, also when a row fails.
+                        Using sw As StreamWriter = New StreamWriter(stream, System.Text.Encoding.UTF8)
 
                         Dim Rerrores As DataRow
 
@@ -1159,7 +1148,7 @@ Public Class Inserta
                             ' Only the text written to the file is padded. InsertaErrores gets the
                             ' unpadded value through CInt.
                             If nk_corre_atencion.Length < 5 Then
-                                nk_corre_atencion = oInsertarDatos.LlenaCeros(nk_corre_atencion.Length, 5)
+                                nk_corre_atencion = oInsertarDatos.LlenaCeros(CInt(nk_corre_atencion), 5)
                             End If
                             InsERR = New InsertarDatos(csOracle, csOracle_2, csOracleVTime, pathLog, s_ruta_lotes)
 
@@ -1168,7 +1157,7 @@ Public Class Inserta
 
                             sw.WriteLine(Rerrores("IDFACTURA") & "  " & nk_corre_atencion & " " & CType(Now.Date.ToShortDateString, String) & " " & "ERR" & " " & Rerrores("OBSERVACIONES"))
                         Next
-                        sw.Close()
+                        End Using
                         stream.Close()
                     Else
                         idErrorGlobal = 1
@@ -1281,7 +1270,7 @@ Public Class Inserta
                 Dim oInsertarDatos_1 As New InsertarDatos(csOracle, csOracle_2, csOracleVTime, pathLog, s_ruta_lotes)
                 oInsertarDatos_1.registra_archivo_procesado_int(sSoloNombreArchivoZip, Now.Date.ToShortDateString, 2)
                 file = New FileInfo(s_ruta_archivos_por_procesar & "\Comprimidos\" & sSoloNombreArchivoZip)
-                file.CopyTo(s_ruta_archivos_por_procesar & "\Por_Procesar\" & sSoloNombreArchivoZip)
+                file.CopyTo(s_ruta_archivos_por_procesar & "\Por_Procesar\" & sSoloNombreArchivoZip, True)
                 file.Delete()
                 file = Nothing
                 oInsertarDatos_1 = Nothing

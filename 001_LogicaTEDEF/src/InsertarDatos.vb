@@ -53,16 +53,13 @@ Public Class InsertarDatos
             End If
 
         Catch ex As Exception
-            ' Creation stops at the first failure, and the exception is only logged, not rethrown.
-            ' The object is still built, holding whichever databases were created before the
-            ' failure.
+            ' Creation stops at the first failure, which is logged (without the connection
+            ' strings, as they hold the credentials) and rethrown.
             Dim sw As New System.IO.StreamWriter(pathLog & "\InsertarDatos.txt", True)
-            sw.WriteLine("csOracle:" & csOracle & ";")
-            sw.WriteLine("csOracle_2:" & csOracle_2 & ";")
-            sw.WriteLine("csOracleVTime:" & csOracleVTime & ";")
             sw.WriteLine("Surgieron errores al intentar conectarse a la Base de Datos <InsertarDatos.Oracle>." & ex.Message)
             sw.Close()
             sw = Nothing
+            Throw
         End Try
     End Sub
 
@@ -83,7 +80,7 @@ Public Class InsertarDatos
 
         Catch ex As Exception
             bProcesTEDEFOK = False
-            bIniTrTEDEF = True
+            bIniTrTEDEF = False
             Throw ex
         End Try
     End Sub
@@ -121,7 +118,7 @@ Public Class InsertarDatos
 
         Catch ex As Exception
             bProcesINSUNIXOK = False
-            bIniTrINSUNIX = True
+            bIniTrINSUNIX = False
             Throw ex
         End Try
     End Sub
@@ -708,7 +705,7 @@ Public Class InsertarDatos
 
     Public Function AgrupaDataTable(ByVal dt As DataTable) As DataTable
         Dim dtAux As DataTable = dt.Clone
-        Dim rows As DataRow() = dt.Select("idFactura='" & 12 & "'")
+        Dim rows As DataRow() = dt.Select("", "idFactura")
         For Each row As DataRow In rows
             dtAux.ImportRow(row)
         Next
@@ -937,7 +934,7 @@ Public Class InsertarDatos
 
                 ceros = ceros & iNum.ToString
             Else
-                ceros = "0"
+                ceros = iNum.ToString
             End If
 
             Return ceros

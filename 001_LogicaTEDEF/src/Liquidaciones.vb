@@ -12,6 +12,7 @@ Public Class Liquidaciones
             objStreamWriter.WriteLine("Surgieron errores al intentar conectarse a la Base de Datos <" & "Liquidaciones" & ".Oracle>." + vbCrLf + ex.Message)
             objStreamWriter.Close()
             objStreamWriter = Nothing
+            Throw
         End Try
     End Sub
 
@@ -57,7 +58,7 @@ Public Class Liquidaciones
             db.AddInParameter(sql, "pVnombrearchivo", DbType.String, xpVnombrearchivo)
             db.AddOutParameter(sql, "xnum", DbType.Int32, xnum)
             Dim i As Integer = db.ExecuteNonQuery(sql)
-            Return i
+            Return CInt(db.GetParameterValue(sql, "xnum"))
         Catch ex As Exception
             Throw ex
         End Try
@@ -108,6 +109,7 @@ Public Class Liquidaciones
             db.AddInParameter(sql, "v_carpeta", DbType.String, v_carpeta)
             db.AddOutParameter(sql, "v_salida", DbType.Int32, v_salida)
             Dim i As Integer = db.ExecuteNonQuery(sql)
+            Return CInt(db.GetParameterValue(sql, "v_salida"))
         Catch ex As Exception
             Throw ex
         End Try

@@ -59,7 +59,7 @@ Public Class ProcedimientosServicios
     Private TError As New DataTable
 
     ''' <summary>
-    ''' A connection failure is logged to InsertarDatos.txt and not rethrown, as in the other
+    ''' A connection failure is logged to InsertarDatos.txt and rethrown, as in the other
     ''' validators.
     ''' </summary>
     Sub New(ByVal connectionString As String, ByVal pathLog As String)
@@ -72,6 +72,7 @@ Public Class ProcedimientosServicios
             sw.WriteLine("Surgieron errores al intentar conectarse a la Base de Datos <ProcedimientosServicios.Oracle>." & ex.Message)
             sw.Close()
             sw = Nothing
+            Throw
         End Try
     End Sub
 

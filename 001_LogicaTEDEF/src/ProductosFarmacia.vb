@@ -58,8 +58,7 @@ Public Class ProductosFarmacia
     Private TError As New DataTable
 
     ''' <summary>
-    ''' A connection failure is logged to InsertarDatos.txt and not rethrown. The object is still
-    ''' built, with db and oLiq left as Nothing from the failing step on.
+    ''' A connection failure is logged to InsertarDatos.txt and rethrown.
     ''' </summary>
     Sub New(ByVal connectionString As String, ByVal pathLog As String)
         Me.pathLog = pathLog
@@ -71,6 +70,7 @@ Public Class ProductosFarmacia
             sw.WriteLine("Surgieron errores al intentar conectarse a la Base de Datos <ProductosFarmacia.Oracle>." & ex.Message)
             sw.Close()
             sw = Nothing
+            Throw
         End Try
     End Sub
     Public Property Pc_nro_ruc_presta_servi() As String
@@ -279,7 +279,7 @@ Public Class ProductosFarmacia
                     Next
                 End If
             End If
-            If i = 0 Then
+            If i = 0 And Len(Valor) = 11 Then
                 xRetorno = True
                 Pc_nro_ruc_presta_servi = Valor
             Else
@@ -309,7 +309,7 @@ Public Class ProductosFarmacia
                 End If
             Next
         End If
-        If i > 0 Then
+        If i > 0 Or Len(Valor) <> 5 Then
             xRetorno = False
             Pc_nro_sede_presta_servi = Valor
             pDESCRIPCION = "Sede No Valido"
@@ -357,7 +357,7 @@ Public Class ProductosFarmacia
                 End If
             Next
         End If
-        If i > 0 Then
+        If i > 0 Or Not EsNumeroDocPago(Valor) Then
             xRetorno = False
             Pc_nro_doc_pago = Valor
             pDESCRIPCION = "Número Documento Pago No Valido"
@@ -371,9 +371,9 @@ Public Class ProductosFarmacia
             Dim Uno As String
             Dim Dos As String
             ' Parsing both halves drops leading zeros but keeps the hyphen, so "0001-000123" is
-            ' stored as "1-123". The first half goes through Int16, so it must fit in 32767.
+            ' stored as "1-123".
             n = InStr(Valor, "-")
-            Uno = Int16.Parse(Mid(Valor, 1, n - 1))
+            Uno = Int64.Parse(Mid(Valor, 1, n - 1))
             Dos = Int32.Parse(Mid(Valor, n + 1))
             Pc_nro_doc_pago = Uno & "-" & Dos
         End If
@@ -386,8 +386,7 @@ Public Class ProductosFarmacia
         Dim xRetorno As Boolean = False
         '06
         Valido = False
-        ' Rejects a value only when none of its characters is a digit. Any value with at least one
-        ' digit passes, and so does an empty one.
+        ' Rejects a value with any character that is not a digit, and an empty one.
         For Each v In Valor.ToCharArray
             If Not Char.IsNumber(CChar(v)) Then
                 i += 1
@@ -395,7 +394,7 @@ Public Class ProductosFarmacia
                 Valido = True
             End If
         Next
-        If i > 0 And Valido = False Then
+        If i > 0 Or Valido = False Then
             xRetorno = False
             Pc_nro_correla_presta = Valor
             pDESCRIPCION = "Correlativo de Prestación No Valido"
@@ -884,8 +883,8 @@ Public Class ProductosFarmacia
                                     Me.nc_nro_doc_pago.ToString, _
                                     Format(Now, "dd/MM/yyyy HH:mm:ss"), _
                                     pDESCRIPCION, ArrErr.Item(i).ToString, _
-                                    Me.nc_nro_correla_presta, _
-                                    Me.nc_cod_correla_produc, _
+                                    CInt(Val(Me.nc_nro_correla_presta)), _
+                                    CInt(Val(Me.nc_cod_correla_produc)), _
                                     Linea, 0, iFila, _
                                     ArrErrCampo.Item(i), _
                                     ArrErrDato.Item(i))
@@ -896,6 +895,7 @@ Public Class ProductosFarmacia
                 ArrErrCampo.Clear()
                 ArrErrDato.Clear()
             End If
+            Return SwErr = 0
         Catch ex As Exception
             Dim sw As New System.IO.StreamWriter(pathLog & "\ProductosFarmacia.txt", True)
             sw.WriteLine("ValidarProductosFarmacia - Error: " & ex.Message)

@@ -190,8 +190,7 @@ Public Class ServicioOdontologico
     End Property
 
     ''' <summary>
-    ''' Characters are checked only for an 11-character value. Any non-digit records error 131
-    ''' against field iCampo.
+    ''' A value that is not 11 digits records error 131 against field iCampo.
     ''' </summary>
     Public Function RucEntidadFactura(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
         Dim i As Integer = 0
@@ -216,7 +215,7 @@ Public Class ServicioOdontologico
 
             End If
 
-            If i = 0 Then
+            If i = 0 And Len(Valor) = 11 Then
                 bRetorno = True
                 Pc_nro_ruc_presta_servi = Valor
             Else
@@ -255,7 +254,7 @@ Public Class ServicioOdontologico
 
         End If
 
-        If iNroDig > 0 Then
+        If iNroDig > 0 Or Len(Valor) <> 5 Then
             bRetorno = False
             Pc_nro_sede_presta_servi = Valor
             Me.pDESCRIPCION = "Sede No Valido"
@@ -319,7 +318,7 @@ Public Class ServicioOdontologico
             Next
         End If
 
-        If iNroDig > 0 Then
+        If iNroDig > 0 Or Not EsNumeroDocPago(Valor) Then
             bRetorno = False
             Pc_nro_doc_pago = Valor
             Me.pDESCRIPCION = "Nº Documento Pago No Valido"
@@ -330,9 +329,9 @@ Public Class ServicioOdontologico
         Else
             bRetorno = True
             ' Both parts are parsed as numbers to drop leading zeros. "0001-000123" is stored as
-            ' "1-123". The part before the hyphen must fit an Int16.
+            ' "1-123".
             iPos = InStr(Valor, "-")
-            sParte1 = CInt(Int16.Parse(Mid(Valor, 1, iPos - 1)))
+            sParte1 = Int64.Parse(Mid(Valor, 1, iPos - 1))
             sParte2 = Int32.Parse(Mid(Valor, iPos + 1))
             Pc_nro_doc_pago = sParte1 & "-" & sParte2
         End If
@@ -526,7 +525,7 @@ Public Class ServicioOdontologico
                 ' code goes to OBSERVACIONES, and every row shares pDESCRIPCION, the message of
                 ' the last failing check.
                 For iTmp As Integer = 0 To ArrErr.Count - 1
-                    EstructuraError(iTmp + 1, Me.Pc_nro_ruc_presta_servi, Me.Pc_nro_sede_presta_servi, Me.Pc_nro_tip_docpago, Me.Pc_nro_doc_pago.ToString, Format(Now, "dd/MM/yyyy HH:mm:ss"), Me.pDESCRIPCION, ArrErr(iTmp).ToString, Me.Pc_nro_correla_aten, 0, Linea, 0, iFila, ArrErrCampo(iTmp), ArrErrDato(iTmp))
+                    EstructuraError(iTmp + 1, Me.Pc_nro_ruc_presta_servi, Me.Pc_nro_sede_presta_servi, Me.Pc_nro_tip_docpago, Me.Pc_nro_doc_pago.ToString, Format(Now, "dd/MM/yyyy HH:mm:ss"), Me.pDESCRIPCION, ArrErr(iTmp).ToString, CInt(Conversion.Val(Me.Pc_nro_correla_aten)), 0, Linea, 0, iFila, ArrErrCampo(iTmp), ArrErrDato(iTmp))
                 Next
 
                 Me.PValidaOdontologia = 0
@@ -535,6 +534,7 @@ Public Class ServicioOdontologico
                 ArrErrCampo.Clear()
                 ArrErrDato.Clear()
             End If
+            Return i = 0
 
 
         Catch ex As Exception

@@ -12,8 +12,8 @@ Public Class ValidaDRALARIA
     '--- OBTENGO CADENA DE CONEXION AL ABRIR OBJETO
     Public Sub New(ByVal connectionString As String, ByVal pathLog As String)
 
-        ' If OracleDatabase cannot be created, db stays Nothing and the message is appended to
-        ' InsertarDatos.txt in pathLog, which is created if absent.
+        ' If OracleDatabase cannot be created, the message is appended to InsertarDatos.txt in
+        ' pathLog, which is created if absent, and the error is rethrown.
         Dim sw As IO.StreamWriter
         Try
             db = New OracleDatabase(connectionString)
@@ -22,6 +22,7 @@ Public Class ValidaDRALARIA
             sw.WriteLine("Surgieron errores al intentar conectarse a la Base de Datos <ValidaDRALARIA.Oracle>." & ex.Message)
             sw.Close()
             sw = Nothing
+            Throw
         End Try
 
     End Sub

@@ -176,7 +176,7 @@ Public Class ValidaInserta
                                     seccion = ""
                                     poliza = ""
                                     cert = ""
-                                    If ramo.Trim.ToUpper <> s_ramo.ToUpper Then
+                                    If ramo.Trim.ToUpper <> s_ramo.Trim.ToUpper Then
 
 
                                         fReg = dt_facturas_pendientes.NewRow()
@@ -223,7 +223,7 @@ Public Class ValidaInserta
                                         seccion = Mid(seccion, 3)
                                     End If
 
-                                    If ramo.Trim.ToUpper <> s_ramo.ToUpper Then
+                                    If ramo.Trim.ToUpper <> s_ramo.Trim.ToUpper Then
 
 
                                         fReg = dt_facturas_pendientes.NewRow()
@@ -366,9 +366,8 @@ Public Class ValidaInserta
 
         Dim vDatos As New DataTable
 
-        ' pathLog is joined here without a separator, unlike the "\InsertarDetalleFactura.txt"
-        ' log, so it must end with one for this log to land inside the folder. The writer appends.
-        Dim _sw As New IO.StreamWriter(pathLog & "ValidadorTEDEF.txt", True)
+        ' The log lands inside pathLog whether or not it ends with a separator. The writer appends.
+        Dim _sw As New IO.StreamWriter(IO.Path.Combine(pathLog, "ValidadorTEDEF.txt"), True)
         _sw.WriteLine(get_fecha_hora_actual_Str())
 
         Try
@@ -491,6 +490,7 @@ Public Class ValidaInserta
                     ' descomprimimos los archivos dentro de administrativo
                     validarEntradasZip(o_zipfile, s_ruta_descomprimidos & "\Admin\" & nombreSoloArchivo)
                     o_zipfile.ExtractAll(s_ruta_descomprimidos & "\Admin\" & nombreSoloArchivo)
+                    o_zipfile.Dispose()
 
                     'Verificacion del Nombre de los Archivos
                     'Empezamos por verificar que existan los archivos dentro del lote
@@ -598,10 +598,12 @@ Public Class ValidaInserta
                     System.IO.Directory.Delete(s_ruta_descomprimidos & "\Admin\" & nombreSoloArchivo, True)
 
                     ' Any missing or misnamed file ends the call here, before any data file is
-                    ' parsed. The zip stays in Comprimidos, nothing is committed, and later zips
-                    ' matched by s_lote_zip are not handled in this call.
+                    ' parsed. The zip stays in Comprimidos, the started transactions are rolled back,
+                    ' and later zips matched by s_lote_zip are not handled in this call.
                     If bTramasCorrectas = False Then
-                        ObjInserta.registra_archivo_procesado_int(s_lote_zip, CDate(Now()).ToShortDateString, "2")
+                        If ObjInserta.bIniTrTEDEF = True Then rollbackTr(1, ObjInserta)
+                        If ObjInserta.bIniTrINSUNIX = True Then rollbackTr(2, ObjInserta)
+                        ObjInserta.registra_archivo_procesado_int(_file.Name, CDate(Now()).ToShortDateString, "2")
                         _sw.Close()
                         Return False
                     End If
@@ -648,7 +650,7 @@ Public Class ValidaInserta
                         _sw.WriteLine(" Hubo Errores al Validar DETALLE FACTURA")
 
                     Else
-                        TDet.Select("", "C_NRO_TIP_DOCPAGO ASC, C_NRO_DOC_PAGO ASC, I_NRO_CORRELA_PRESTA ASC")
+                        Dim filasOrdenadas As DataRow() = TDet.Select("", "C_NRO_TIP_DOCPAGO ASC, C_NRO_DOC_PAGO ASC, I_NRO_CORRELA_PRESTA ASC")
 
                         Dim s_ultimo_tipo_doc As String = ""
                         Dim s_ultimo_nro_doc_pago As String = ""
@@ -656,7 +658,7 @@ Public Class ValidaInserta
                         Dim s_1641_declarado As String = ""
 
 
-                        For Each drDet As DataRow In TDet.Rows
+                        For Each drDet As DataRow In filasOrdenadas
                             Dim s_ruc As String
                             Dim s_sede As String
                             Dim s_tipo_doc_pago As String
@@ -681,9 +683,9 @@ Public Class ValidaInserta
                             s_valor_autorizacion_1641 = Trim(drDet("C_NRO_DOC_AUTORI_PRESTA"))
 
                             ' A row's authorization number is compared only with the previous row,
-                            ' and only when both share TIP_DOCPAGO and DOC_PAGO. Rows of one
-                            ' document must therefore be adjacent in TDet. The first row of each
-                            ' document sets the reference values.
+                            ' and only when both share TIP_DOCPAGO and DOC_PAGO; the sort puts the
+                            ' rows of one document together. The first row of each document sets
+                            ' the reference values.
                             If s_ultimo_tipo_doc <> s_tipo_doc_pago Or s_ultimo_nro_doc_pago <> s_nro_doc_pago_declarado Then
                                 s_ultimo_tipo_doc = s_tipo_doc_pago
                                 s_ultimo_nro_doc_pago = s_nro_doc_pago_declarado
@@ -895,7 +897,8 @@ Public Class ValidaInserta
                         ' The report is written as UTF-8 to Errores\<zip name without
                         ' extension>\<same>_<Tiempo()>.txt, one line per error row.
                         Dim stream2 As IO.Stream = IO.File.OpenWrite(s_ruta_fisica_errores & nombre_archivo & "_" & hora_fracturacion & ".txt")
-                        Dim sw2 As IO.StreamWriter = New IO.StreamWriter(stream2, System.Text.Encoding.UTF8)
+                        ' Using closes the writer, and the stream with it, also when a row fails.
+                        Using sw2 As IO.StreamWriter = New IO.StreamWriter(stream2, System.Text.Encoding.UTF8)
 
                         Dim ObjAdmErrores As InsertarDatos
                         For Each drErr As DataRow In tError.Rows
@@ -906,7 +909,7 @@ Public Class ValidaInserta
                             s_nro_correlativo_prestacion = drErr("C_NRO_CORRE_PRESTA")
 
                             If s_nro_correlativo_prestacion.Length < 5 Then
-                                s_nro_correlativo_prestacion = ObjInserta.LlenaCeros(s_nro_correlativo_prestacion.Length, 5)
+                                s_nro_correlativo_prestacion = ObjInserta.LlenaCeros(CInt(s_nro_correlativo_prestacion), 5)
                             End If
 
 
@@ -932,10 +935,7 @@ Public Class ValidaInserta
 
                             sw2.WriteLine(drErr("IDFACTURA") & "  " & s_nro_correlativo_prestacion & " " & Now().ToShortDateString & " " & "ERR" & " " & drErr("OBSERVACIONES"))
                         Next
-                        sw2.Close()
-                        If sw2 Is Nothing = False Then
-                            sw2 = Nothing
-                        End If
+                        End Using
                         stream2.Close()
 
                         If stream2 Is Nothing = False Then
@@ -1070,7 +1070,7 @@ Public Class ValidaInserta
                 ObjLoteProcesado = Nothing
 
                 Dim InfoFile As New IO.FileInfo(rutaLote & "\Comprimidos\" & nro_lote_ZIP)
-                InfoFile.CopyTo(rutaLote & "\Por_Procesar\" & nro_lote_ZIP)
+                InfoFile.CopyTo(rutaLote & "\Por_Procesar\" & nro_lote_ZIP, True)
                 InfoFile.Delete()
                 InfoFile = Nothing
             End If

@@ -61,7 +61,7 @@ Public Class ValidarDetalleFactura
     Private TError As New DataTable
 
     ''' <summary>
-    ''' A connection failure is logged to InsertarDatos.txt and not rethrown, as in the other
+    ''' A connection failure is logged to InsertarDatos.txt and rethrown, as in the other
     ''' validators.
     ''' </summary>
     Sub New(ByVal connectionString As String, ByVal pathLog As String)
@@ -73,6 +73,7 @@ Public Class ValidarDetalleFactura
             sw.WriteLine("Surgieron errores al intentar conectarse a la Base de Datos <ValidarDetalleFactura.Oracle>." & ex.Message)
             sw.Close()
             sw = Nothing
+            Throw
         End Try
     End Sub
 

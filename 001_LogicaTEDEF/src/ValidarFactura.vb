@@ -27,9 +27,7 @@ Public Class ValidarFactura
     Public TError As New DataTable
 
     ''' <summary>
-    ''' If any connection step fails, the error is appended to InsertarDatos.txt and swallowed, so
-    ''' the object is still built. Members assigned after the failing step stay Nothing, and
-    ''' bExisteClinica needs oLiq.
+    ''' If any connection step fails, the error is appended to InsertarDatos.txt and rethrown.
     ''' </summary>
     Sub New(ByVal conectionString As String, ByVal pathLog As String)
         Me.pathLog = pathLog
@@ -43,6 +41,7 @@ Public Class ValidarFactura
             escribir.WriteLine("Surgieron errores al intentar conectarse a la Base de Datos <ValidarFactura.Oracle>." & ex.Message)
             escribir.Close()
             escribir = Nothing
+            Throw
         End Try
     End Sub
     Dim nd_fec_envio As String
@@ -508,6 +507,10 @@ Public Class ValidarFactura
             escribir.WriteLine("ValidarFactura - Error: " & ex.Message)
             escribir.Close()
             escribir = Nothing
+            ' The failed line's entries must not reach the next line validated.
+            ArrErr.Clear()
+            ArrErrCampo.Clear()
+            ArrErrDato.Clear()
             Throw ex
         End Try
     End Function
@@ -754,24 +757,23 @@ Public Class ValidarFactura
                         Dim f As String = annio & "/" & mes & "/" & dia
                         If IsDate(f) Then
                             errorLinea = True
-                            Pd_fec_envio = fecha
-                        Else
-                            errorLinea = False
-                            Pd_fec_envio = fecha
-                            ' With bError False the caller records its own error.
-                            ' FechaInicioPeriodo does so with code 15, so the line gets one entry,
-                            ' not two.
-                            If bError Then
-                                pDESCRIPCION = "Factura = Fecha no Válida"
-                                ArrErr.Add("1")
-                                pOBSERVACIONES = "Factura = La Fecha Registrada no Corresponde la Formato AAAAMMDD"
-                                ArrErrCampo.Add(iCampo)
-                                ArrErrDato.Add(fecha)
-                            End If
                         End If
                     End If
                 End If
             End If
+        End If
+        ' Only the send date (field 1) is kept here; FechaInicioPeriodo keeps its own date.
+        If iCampo = 1 Then
+            Pd_fec_envio = fecha
+        End If
+        ' With bError False the caller records its own error. FechaInicioPeriodo does so with
+        ' code 15, so the line gets one entry, not two.
+        If Not errorLinea And bError Then
+            pDESCRIPCION = "Factura = Fecha no Válida"
+            ArrErr.Add("1")
+            pOBSERVACIONES = "Factura = La Fecha Registrada no Corresponde la Formato AAAAMMDD"
+            ArrErrCampo.Add(iCampo)
+            ArrErrDato.Add(fecha)
         End If
 
 
@@ -791,20 +793,19 @@ Public Class ValidarFactura
                         If IsNumeric(Trim(hora.Substring(4, hora.Length - 4))) Then
                             If Int32.Parse(Trim(hora.Substring(4, hora.Length - 4))) <= 59 Then
                                 errorLinea = True
-                                Pd_hora_envio = hora
-                            Else
-                                errorLinea = False
-                                Pd_hora_envio = hora
-                                pDESCRIPCION = "Hora no Válida"
-                                pOBSERVACIONES = "La Hora Registrada no Corresponde la Formato HHMMSS"
-                                ArrErr.Add("2")
-                                ArrErrCampo.Add(iCampo)
-                                ArrErrDato.Add(hora)
                             End If
                         End If
                     End If
                 End If
             End If
+        End If
+        Pd_hora_envio = hora
+        If Not errorLinea Then
+            pDESCRIPCION = "Hora no Válida"
+            pOBSERVACIONES = "La Hora Registrada no Corresponde la Formato HHMMSS"
+            ArrErr.Add("2")
+            ArrErrCampo.Add(iCampo)
+            ArrErrDato.Add(hora)
         End If
         Return errorLinea
     End Function
@@ -886,7 +887,7 @@ Public Class ValidarFactura
                 End If
             End If
 
-            If iCantidadError = 0 Then
+            If iCantidadError = 0 And Len(Valor) = 11 Then
                 errorLinea = True
                 Pc_nro_ruc_presta_servi = Valor
             Else
@@ -956,7 +957,7 @@ Public Class ValidarFactura
         End If
 
 
-        If iCantidadError > 0 Then
+        If iCantidadError > 0 Or Not EsNumeroDocPago(Valor) Then
             'True : Paso
             'False : Tiene Error
             errorLinea = False
@@ -972,12 +973,9 @@ Public Class ValidarFactura
             Dim np As Integer
             Dim nAnnio As String
             Dim numeroFactura As String
-            ' Precondition: the value holds a '-' with digits on both sides. With no '-', np is 0,
-            ' Mid gets a length of -1 and throws. An empty side, a left part above 32767 or a
-            ' right part beyond Integer range throws on parse. Any of these leaves b and is logged
-            ' by b and by ListaFactura.
+            ' The value holds a '-' with digits on both sides, as EsNumeroDocPago checked.
             np = InStr(Valor, "-")
-            nAnnio = Short.Parse(Mid(Valor, 1, np - 1))
+            nAnnio = Long.Parse(Mid(Valor, 1, np - 1))
             numeroFactura = Integer.Parse(Mid(Valor, np + 1))
             ' Leading zeros are dropped on both sides, so the stored number can differ from the
             ' file text: "001-0001234" becomes "1-1234". idFactura and the valid-invoice row use
@@ -1014,19 +1012,18 @@ Public Class ValidarFactura
                         Dim f As String = annio & "/" & mes & "/" & dia
                         If IsDate(f) Then
                             errorLinea = True
-                            nc_fec_emision = fecha
-                        Else
-                            errorLinea = False
-                            nc_fec_emision = fecha
-                            pDESCRIPCION = "Fecha de Emisión No Valida"
-                            pOBSERVACIONES = "La Fecha de Emisión no corresponde al Formato AAAAMMDD"
-                            ArrErr.Add("12")
-                            ArrErrCampo.Add(iCampo)
-                            ArrErrDato.Add(fecha)
                         End If
                     End If
                 End If
             End If
+        End If
+        nc_fec_emision = fecha
+        If Not errorLinea Then
+            pDESCRIPCION = "Fecha de Emisión No Valida"
+            pOBSERVACIONES = "La Fecha de Emisión no corresponde al Formato AAAAMMDD"
+            ArrErr.Add("12")
+            ArrErrCampo.Add(iCampo)
+            ArrErrDato.Add(fecha)
         End If
         Return errorLinea
     End Function
@@ -1343,7 +1340,7 @@ Public Class ValidarFactura
 
             If nCantidad > 0 Then
                 errorLinea = False
-                Pf_monto_prepactado = Valor
+                Pf_monto_total = Valor
                 pDESCRIPCION = "Monto Total No Valido"
                 pOBSERVACIONES = "El Monto Total no corresponde al rango Númerico [0-9]"
                 ArrErr.Add("21")
@@ -1352,13 +1349,13 @@ Public Class ValidarFactura
             Else
 
                 If MecaPago = "02" Or MecaPago = "05" Then
-                    ' CDbl needs the texts to be numbers. A blank amount throws
-                    ' InvalidCastException, which propagates out of b. These are the raw line
-                    ' texts, whatever their own checks decided.
-                    Dim montoTmp As Double = (CDbl(MPrepactado)) + CDbl(MIgv)
-                    ' In this branch prepactado plus IGV is compared with the total as raw
-                    ' Doubles, with no rounding.
-                    If montoTmp = CDbl(Valor) Then
+                    ' These are the raw line texts, whatever their own checks decided. Val reads a
+                    ' blank amount as 0 and stops at the first character that is not part of a
+                    ' number, so a bad amount gives a mismatch here instead of an exception.
+                    Dim montoTmp As Double = (Val(MPrepactado)) + Val(MIgv)
+                    ' Prepactado plus IGV is rounded to two decimals before comparing, because
+                    ' Double sums are inexact.
+                    If Math.Round(montoTmp, 2) = Val(Valor) Then
                         errorLinea = True
                         Pf_monto_total = Valor
                     Else
@@ -1371,7 +1368,7 @@ Public Class ValidarFactura
                         ArrErrDato.Add("MPrepactado:" & MPrepactado & "; MIgv:" & MIgv & "; Valor:" & Valor)
                     End If
                 Else
-                    Dim montoTmp As Double = (CDbl(MontoNeto.Trim()) + CDbl(MIgv.Trim()))
+                    Dim montoTmp As Double = (Val(MontoNeto.Trim()) + Val(MIgv.Trim()))
                     ' Neto plus IGV is rounded to two decimals and formatted before comparing,
                     ' because Double sums are inexact. "0.10" + "0.20" gives 0.30000000000000004,
                     ' which is not equal to 0.30 but formats as "0.30".
@@ -1381,7 +1378,7 @@ Public Class ValidarFactura
                     Else
                         ' This covers totals written with leading zeros. "0000000118.00" does not
                         ' match the formatted "118.00" as text, but it equals 118 as a Double.
-                        If montoTmp = CDbl(Valor.Trim()) Then
+                        If Math.Round(montoTmp, 2) = Val(Valor.Trim()) Then
                             errorLinea = True
                             Pf_monto_total = Valor
                         Else

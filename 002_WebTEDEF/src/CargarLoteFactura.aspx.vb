@@ -18,7 +18,7 @@ Partial Public Class CargarLoteFactura
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If Session("nidusuario") Is Nothing OrElse Session("nidusuario").ToString.Trim = "" Then
-            Response.Redirect("~/Login/Login.aspx", False)
+            Response.Redirect("~/Login/Login.aspx", True)
         End If
 
         Dim s_conn As String = ConfigurationManager.ConnectionStrings("Oracle").ConnectionString
@@ -94,7 +94,7 @@ Partial Public Class CargarLoteFactura
 
             Dim obj_Liquidaciones As New LogicaTEDEF.Liquidaciones(s_conn, s_ruta_log)
 
-            strsql = "select TO_CHAR(D.DFECHA,'DD/MM/YYYY HH:MI:SS') FECHAREGISTRO, D.RUC, D.SEDE " & _
+            strsql = "select TO_CHAR(D.DFECHA,'DD/MM/YYYY HH24:MI:SS') FECHAREGISTRO, D.RUC, D.SEDE " & _
                 "     , D.TIPO_DOCPAGO, D.NRO_DOCPAGO " & _
                 "     , (SELECT VCODIGOERROR FROM MT_WEB_ERRORES_VALIDACION WHERE NIDERROR=D.NIDERROR) IDERROR " & _
                 "     , (SELECT 'TABLA: ' || VTABLA || ', CAMPO:' || NCAMPO || ', DESCRIPCION: ' || VDESCRIPCION FROM MT_WEB_ERRORES_VALIDACION WHERE NIDERROR=D.NIDERROR) DESCRIPCION " & _
@@ -105,7 +105,7 @@ Partial Public Class CargarLoteFactura
                 "   and c.VNOMBREARCHIVO='" & s_archivo.Replace("'", "''") & "' and rownum<=20"
 
             dtErrores = obj_Liquidaciones.ListaDatos(strsql)
-            If dtErrores Is Nothing Or dtErrores.Rows.Count = 0 Then
+            If dtErrores Is Nothing OrElse dtErrores.Rows.Count = 0 Then
                 dtErrores = CrearDT(True)
             End If
         End If
@@ -149,17 +149,20 @@ Partial Public Class CargarLoteFactura
         Dim obj_insertar As LogicaTEDEF.InsertarDatos
         Dim proc_beneficiario As Boolean
 
-        objTexto = objTedef.ListaDatos("select nombreclinica from clinica where ruc = '" & Mid(s_archivo, 5, 11).Replace("'", "''") & "' and idclinica = " & Trim(CStr(CLng(Mid(s_archivo, 17, 5)))))
-
-        s_ruc = Mid(s_archivo, 5, 11)
-        s_nombre_clinica = objTexto.Rows(0)(0).ToString
-        s_id_clinica = Mid(s_archivo, 17, 5)
-        s_nro_lote = Mid(s_archivo, 23, 7)
-        s_nombre_archivo = s_archivo
-
-        Dim s_path_origen As New IO.FileInfo(s_ruta_lotes & "\Por_Procesar\" & s_nombre_archivo)
-        Dim dblLength As Double = s_path_origen.Length
+        Dim s_path_origen As IO.FileInfo = Nothing
+        Dim dblLength As Double
         Try
+            ' A name whose sede is not a number, or names no clinic, ends here with its message.
+            objTexto = objTedef.ListaDatos("select nombreclinica from clinica where ruc = '" & Mid(s_archivo, 5, 11).Replace("'", "''") & "' and idclinica = " & Trim(CStr(CLng(Mid(s_archivo, 17, 5)))))
+
+            s_ruc = Mid(s_archivo, 5, 11)
+            s_nombre_clinica = objTexto.Rows(0)(0).ToString
+            s_id_clinica = Mid(s_archivo, 17, 5)
+            s_nro_lote = Mid(s_archivo, 23, 7)
+            s_nombre_archivo = s_archivo
+
+            s_path_origen = New IO.FileInfo(s_ruta_lotes & "\Por_Procesar\" & s_nombre_archivo)
+            dblLength = s_path_origen.Length
             s_path_origen.CopyTo(s_ruta_lotes & "\Comprimidos\" & s_nombre_archivo)
             archivoMovido = True
             s_path_origen.Delete()
@@ -195,7 +198,7 @@ Partial Public Class CargarLoteFactura
             If Not obj_ValidaInserta_error.tError Is Nothing Then
                 usuario = CLng(Session("nidusuario"))
                 obj_insertar = New LogicaTEDEF.InsertarDatos(s_conn, s_conn_2, s_conn_vtime, s_ruta_log, s_ruta_lotes)
-                nidlote_error = obj_insertar.InsertaLotesxUsuario(usuario, s_nombre_archivo, s_ruta_lotes + "Comprimidos\", dblLength, 0)
+                nidlote_error = obj_insertar.InsertaLotesxUsuario(usuario, s_nombre_archivo, s_ruta_lotes + "\Comprimidos\", dblLength, 0)
                 Dim itemcab As Integer
                 For Each drEachRow As DataRow In obj_ValidaInserta_error.tError.Rows
                     itemcab = CInt(drEachRow("OBSERVACIONES"))
@@ -214,11 +217,13 @@ Partial Public Class CargarLoteFactura
                 Next
             End If
         Catch ex As Exception
+            ' A copy left in Comprimidos while the lot is still in Por_Procesar is removed.
             If archivoProcesado = False Then
                 If archivoMovido Then
-                    Call s_path_origen.Delete()
+                    Call IO.File.Delete(s_ruta_lotes & "\Comprimidos\" & s_nombre_archivo)
                 End If
             End If
+            proc_beneficiario = False
             lsError = ex.Message
         Finally
             If Not obj_ValidaInserta_error Is Nothing Then
@@ -237,7 +242,7 @@ Partial Public Class CargarLoteFactura
                 usuario = CLng(Session("nidusuario"))
                 obj_insertar = New LogicaTEDEF.InsertarDatos(s_conn, s_conn_2, s_conn_vtime, s_ruta_log, s_ruta_lotes)
                 llNroIntentosError = obj_insertar.InsertaLotesxUsuario(usuario _
-                                                , s_nombre_archivo, s_ruta_lotes + "Comprimidos\", dblLength, 0)
+                                                , s_nombre_archivo, s_ruta_lotes + "\Comprimidos\", dblLength, 0)
                 lblErrordos.Text = obj_Inserta_error.s_VariableMensaje
 
                 obj_insertar.InsertaLotesxUsuarioError(usuario _
@@ -295,13 +300,18 @@ Partial Public Class CargarLoteFactura
     End Sub
 
     Protected Sub imgCarLot_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles imgCarLot.Click
-        Dim s_fileName As String = fileLote.FileName
+        Dim s_fileName As String = IO.Path.GetFileName(fileLote.FileName)
         Dim s_rutaTemp As String = Server.MapPath("~/TmpFiles\") + s_fileName
         Dim s_rutaDestinoDefinitiva As String = Me.s_ruta_lotes + "\Por_Procesar\" + s_fileName
 
         Dim s_ruc As String = Mid(s_fileName, 5, 11)
 
         lblErrordos.Text = ""
+
+        If Not s_fileName.ToLower.EndsWith(".zip") Then
+            lblError.Text = "Solo se permite subir lotes comprimidos (.zip)"
+            Exit Sub
+        End If
 
         If Not Me.s_ruc = s_ruc Then
             lblError.Text = "No se permite subir archivos de otra clinica"

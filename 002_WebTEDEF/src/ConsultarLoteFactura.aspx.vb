@@ -7,8 +7,7 @@ Public Class ConsultarLoteFactura
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
         If (Session("nidusuario") Is Nothing) OrElse (CStr(Session("nidusuario")).Trim = "") Then
-            Response.Redirect("~/Login/Login.aspx", False)
-            Exit Sub
+            Response.Redirect("~/Login/Login.aspx", True)
         End If
 
         Dim sConnectionString As String = System.Configuration.ConfigurationManager.ConnectionStrings("Oracle").ConnectionString
@@ -62,7 +61,7 @@ Public Class ConsultarLoteFactura
         Dim dtN As DataTable = obj.ListaDatos("select nvl(max(NITEM),0) from T_WEB_LOTES_X_USUARIO where NIDUSUARIO = " & nidusuario & " and VNOMBREARCHIVO='" & lote & "' ")
         Dim niditem As String = dtN.Rows(0).Item(0).ToString
 
-        sFiltro = "select TO_CHAR(D.DFECHA,'DD/MM/YYYY HH:MI:SS') FECHAREGISTRO" & _
+        sFiltro = "select TO_CHAR(D.DFECHA,'DD/MM/YYYY HH24:MI:SS') FECHAREGISTRO" & _
             ", D.RUC" & _
             ", D.SEDE" & _
             "      , D.TIPO_DOCPAGO" & _
@@ -84,7 +83,7 @@ Public Class ConsultarLoteFactura
 
         Dim dtErrores As DataTable = obj.ListaDatos(sFiltro)
 
-        If dtErrores Is Nothing Or dtErrores.Rows.Count = 0 Then
+        If dtErrores Is Nothing OrElse dtErrores.Rows.Count = 0 Then
             dtErrores = CrearDTError(True)
         End If
         gvError.DataSource = dtErrores
@@ -120,7 +119,7 @@ Public Class ConsultarLoteFactura
 
         Dim dt As DataTable = obj.ListaDatos(sFiltro)
 
-        If dt Is Nothing Or dt.Rows.Count = 0 Then
+        If dt Is Nothing OrElse dt.Rows.Count = 0 Then
             dt = CrearDT(True)
         End If
 

@@ -10,7 +10,7 @@ Public Class Login
         pathDefaul_log = AppDomain.CurrentDomain.BaseDirectory
         If System.IO.Directory.Exists(pathLog) = False Then
             pathLog = pathDefaul_log
-            Dim Filewriter As New System.IO.StreamWriter(pathLog)
+            Dim Filewriter As New System.IO.StreamWriter(System.IO.Path.Combine(pathLog, "Login.txt"))
             Filewriter.WriteLine("NOTA: No existe la ruta <pathLog> indicada en el archivo <Web.config>, en su cambio se usara la carpeta <" & pathDefaul_log & ">")
             Filewriter.Close()
             Filewriter = Nothing
