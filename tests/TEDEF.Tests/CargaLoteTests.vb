@@ -50,7 +50,7 @@ Public Class CargaLoteTests
         Assert.Equal(0L, Cuenta("cot_tedef_factura", "1-" & CLng(lote)))
         Dim errores As String = "select count(*) from t_web_lotes_x_usuario_errores e join t_web_lotes_x_usuario c on c.nidusuario = e.nidusuario and c.nitem = e.nitemcab where c.vnombrearchivo = @p0 and e.niderror = 48"
         Assert.Equal(1L, CLng(Valor(errores, NombreZip(lote))))
-        Dim carpeta As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "002_WebTEDEF", "src", "Archivos_Tedef", "Errores", NombreZip(lote).Replace(".zip", ""))
+        Dim carpeta As String = Path.Combine(Navegador.Raiz, "Archivos_Tedef", "Errores", NombreZip(lote).Replace(".zip", ""))
         Assert.Single(Directory.GetFiles(carpeta))
 
         n.SubirLote(NombreZip(lote), Zip(lote, Archivos(doc)))
@@ -114,5 +114,40 @@ Public Class CargaLoteTests
         Finally
             Valor("insert into ramo_seccion values (66, @p0)", seccion)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub SinSesionLaCargaNoCorre()
+        Dim conSesion As Navegador = Entrar()
+        conSesion.Abrir("/Procesos/CargarLoteFactura.aspx")
+        Dim sinSesion As New Navegador(False) With {.Html = conSesion.Html, .Direccion = conSesion.Direccion}
+        Dim r = sinSesion.EnviarArchivo(New Dictionary(Of String, String) From {{"ctl00$cphPrincipal$imgCarLot.x", "5"}, {"ctl00$cphPrincipal$imgCarLot.y", "5"}},
+                                        "ctl00$cphPrincipal$fileLote", "TED_", {1})
+
+        Assert.Equal(HttpStatusCode.Found, r.StatusCode)
+        Assert.False(File.Exists(Path.Combine(Navegador.Raiz, "Archivos_Tedef", "Por_Procesar", "TED_")))
+    End Sub
+
+    <Fact>
+    Public Sub SoloSeSubenLotesZipYLasCarpetasDeLotesNoSeSirven()
+        Dim nombre As String = NombreZip(NuevoLote()).Replace(".zip", ".aspx")
+        Dim n As Navegador = Entrar()
+        n.SubirLote(nombre, Text.Encoding.UTF8.GetBytes("<%@ Page Language=""VB"" %>hola"))
+
+        Assert.Contains("Solo se permite subir lotes comprimidos (.zip)", n.Html)
+        Assert.False(File.Exists(Path.Combine(Navegador.Raiz, "Archivos_Tedef", "Por_Procesar", nombre)))
+        File.WriteAllText(Path.Combine(Navegador.Raiz, "Archivos_Tedef", "Log", "prueba.txt"), "hola")
+        Assert.NotEqual(HttpStatusCode.OK, New Navegador(False).Abrir("/Archivos_Tedef/Log/prueba.txt").StatusCode)
+    End Sub
+
+    <Fact>
+    Public Sub UnLoteDeSedeNoNumericaMuestraElError()
+        Dim lote As String = NuevoLote()
+        Dim n As Navegador = Entrar()
+        Dim r = n.SubirLote(NombreZip(lote).Replace("_" & Sede & "_", "_0000A_"), Zip(lote, Archivos("001-" & lote)))
+
+        Assert.Equal(HttpStatusCode.OK, r.StatusCode)
+        Assert.Contains("0000A", n.Html)
+        Assert.DoesNotContain("Lote procesado satisfactoriamente", n.Html)
     End Sub
 End Class

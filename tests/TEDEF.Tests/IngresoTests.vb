@@ -56,4 +56,28 @@ Public Class IngresoTests
         Assert.Equal(HttpStatusCode.OK, r.StatusCode)
         Assert.Contains("mantenimiento", n.Html)
     End Sub
+
+    <Fact>
+    Public Sub UnaClinicaDeRucUnoIngresaALaPaginaPrincipal()
+        Valor("insert into clinica (ruc, idclinica, nombreclinica, clave, cod_proveedor_lp, vsucursal) values ('1', 9, 'Clinica Uno', 'uno', 1, '9')")
+        Try
+            Dim n As New Navegador
+            n.Ingresar("1", "uno")
+            Assert.Equal("/Login/Principal.aspx", n.Direccion.AbsolutePath)
+        Finally
+            Valor("delete from clinica where ruc = '1'")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SinLaCarpetaDeLogElIngresoSeMuestra()
+        Dim log As String = IO.Path.Combine(Navegador.Raiz, "Archivos_Tedef", "Log")
+        IO.Directory.Move(log, log & "_")
+        Try
+            Assert.Equal(HttpStatusCode.OK, New Navegador().Abrir("/Login/Login.aspx").StatusCode)
+        Finally
+            IO.Directory.Move(log & "_", log)
+            IO.File.Delete(IO.Path.Combine(Navegador.Raiz, "Login.txt"))
+        End Try
+    End Sub
 End Class

@@ -40,8 +40,21 @@ Public Class LibreriaTests
         Assert.Equal(3, Valor("select i_nro_estado from cot_tedef_factura where c_nro_doc_pago = @p0", doc))
 
         Dim carpetaLote As String = "Lotes\" & NuevoLote()
-        l.InsertaRuta("Lotes de la sede 1", carpetaLote, 0)
-        Assert.Equal("Lotes de la sede 1", Valor("select descripcion from rutas where carpeta = @p0", carpetaLote))
+        Dim id As Integer = l.InsertaRuta("Lotes de la sede 1", carpetaLote, 0)
+        Assert.Equal("Lotes de la sede 1|" & id, Valor("select descripcion || '|' || idruta from rutas where carpeta = @p0", carpetaLote))
+    End Sub
+
+    <Fact>
+    Public Sub LlenaCerosYAgrupaDataTableNoPierdenDatos()
+        Dim datos As New InsertarDatos(Conexion, Conexion, Conexion, Carpeta, Carpeta)
+        Assert.Equal("123456", datos.LlenaCeros(123456, 5))
+
+        Dim t As New DataTable
+        t.Columns.Add("idFactura")
+        For Each id As String In {"B", "12", "A"}
+            t.Rows.Add(id)
+        Next
+        Assert.Equal({"12", "A", "B"}, datos.AgrupaDataTable(t).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
     End Sub
 
     <Fact>

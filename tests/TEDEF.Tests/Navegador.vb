@@ -6,6 +6,10 @@ Imports System.Text.RegularExpressions
 ''' </summary>
 Public Class Navegador
     Public Shared ReadOnly Base As String = If(Environment.GetEnvironmentVariable("TEDEF_URL"), "http://127.0.0.1:8080")
+    ''' <summary>
+    ''' The web root that the started program serves, in this checkout.
+    ''' </summary>
+    Public Shared ReadOnly Raiz As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "002_WebTEDEF", "src"))
 
     Private ReadOnly cliente As HttpClient
     Public Property Html As String = ""

@@ -37,10 +37,13 @@ Public Module Tramas
         Return s.ToString
     End Function
 
-    Public Function Dfac(ByVal doc As String) As String
-        Return Linea("20261201", 8, "101500", 6, "01", 2, "0000001", 7, "LP", 2, Ruc, 11, Sede, 5, "01", 2, doc, 11, "T", 1,
+    ''' <summary>
+    ''' A DFAC line; campos replaces the fields given by number (1 to 22).
+    ''' </summary>
+    Public Function Dfac(ByVal doc As String, Optional ByVal campos As Dictionary(Of Integer, String) = Nothing) As String
+        Return Reemplazar(New List(Of Object) From {"20261201", 8, "101500", 6, "01", 2, "0000001", 7, "LP", 2, Ruc, 11, Sede, 5, "01", 2, doc, 11, "T", 1,
                      "20261130", 8, "01", 2, "00001", 5, "", 8, "", 14, "01", 2, "        100.00", 14, "         18.00", 14,
-                     "        118.00", 14, "N", 1, "", 11, "N", 1)
+                     "        118.00", 14, "N", 1, "", 11, "N", 1}, campos)
     End Function
 
     ''' <summary>
@@ -56,13 +59,17 @@ Public Module Tramas
         Return Reemplazar(f, campos)
     End Function
 
-    Public Function Dfar(ByVal doc As String) As String
-        Return Linea(Ruc, 11, Sede, 5, "01", 2, doc, 11, "00001", 5, "001", 3, "M", 1, "PRD00000001", 11, "2", 7,
-                     "         10.00", 14, "         20.00", 14, "         20.00", 14, "          0.00", 14, "A09", 7, Ruc, 11, "A", 1)
+    Public Function Dfar(ByVal doc As String, Optional ByVal campos As Dictionary(Of Integer, String) = Nothing) As String
+        Return Reemplazar(New List(Of Object) From {Ruc, 11, Sede, 5, "01", 2, doc, 11, "00001", 5, "001", 3, "M", 1, "PRD00000001", 11, "2", 7,
+                     "         10.00", 14, "         20.00", 14, "         20.00", 14, "          0.00", 14, "A09", 7, Ruc, 11, "A", 1}, campos)
     End Function
 
-    Public Function Ddia(ByVal doc As String) As String
-        Return Linea(Ruc, 11, Sede, 5, "01", 2, doc, 11, "00001", 5, "A09", 7, "P", 1, "1", 1, "", 14)
+    Public Function Ddia(ByVal doc As String, Optional ByVal campos As Dictionary(Of Integer, String) = Nothing) As String
+        Return Reemplazar(New List(Of Object) From {Ruc, 11, Sede, 5, "01", 2, doc, 11, "00001", 5, "A09", 7, "P", 1, "1", 1, "", 14}, campos)
+    End Function
+
+    Public Function Dden(ByVal doc As String, Optional ByVal campos As Dictionary(Of Integer, String) = Nothing) As String
+        Return Reemplazar(New List(Of Object) From {Ruc, 11, Sede, 5, "01", 2, doc, 11, "00001", 5, "001", 3, "18", 2, "O", 1}, campos)
     End Function
 
     ''' <summary>

@@ -93,6 +93,70 @@ Public Class ValidadoresTests
         Assert.Equal({Ruc & Sede & "01" & "1-1234", Ruc & Sede & "01" & "2-10"}, procedimientos.Rows.Cast(Of DataRow).Select(Function(r) r("idFactura").ToString).ToArray)
     End Sub
 
+    ''' <summary>
+    ''' A bad field of a DFAC, DDIA, DFAR or DDEN line gives its code, and the valid line after it is
+    ''' still read.
+    ''' </summary>
+    <Theory>
+    <InlineData("DFAC", 1, "2026AB01", "1@1")>
+    <InlineData("DFAC", 2, "250000", "2@2")>
+    <InlineData("DFAC", 9, "00100012345", "10@9")>
+    <InlineData("DDIA", 4, "00100012345", "91@4")>
+    <InlineData("DDIA", 5, "ABCDE", "92@5")>
+    <InlineData("DDIA", 5, "0000A", "92@5")>
+    <InlineData("DFAR", 4, "00100012345", "74@4")>
+    <InlineData("DFAR", 6, "0A1", "76@6")>
+    <InlineData("DDEN", 4, "00100012345", "135@4")>
+    <InlineData("DDEN", 5, "ABC", "136@5")>
+    Public Sub UnCampoMalFormadoDaSuCodigoYElArchivoSigue(ByVal tipo As String, ByVal campo As Integer, ByVal valor As String, ByVal esperados As String)
+        Dim campos As New Dictionary(Of Integer, String) From {{campo, valor}}
+        Dim validas As DataTable, errores As DataTable
+        Select Case tipo
+            Case "DFAC"
+                Dim v As New ValidarFactura(Conexion, Carpeta)
+                validas = v.ListaFactura(Archivo({Dfac("001-0001234", campos), Dfac("001-0001235")}))
+                errores = v.ListaErrores()
+            Case "DDIA"
+                Dim v As New Diagnosticos(Conexion, Carpeta)
+                validas = v.ListaDiagnostico(Archivo({Ddia("001-0001234", campos), Ddia("001-0001235")}))
+                errores = v.ListaErrores()
+            Case "DFAR"
+                Dim v As New ProductosFarmacia(Conexion, Carpeta)
+                validas = v.ListaProductos(Archivo({Dfar("001-0001234", campos), Dfar("001-0001235")}))
+                errores = v.ListaErrores()
+            Case Else
+                Dim v As New ServicioOdontologico(Conexion, Carpeta)
+                validas = v.ListaServicosOdontologicos(Archivo({Dden("001-0001234", campos), Dden("001-0001235")}))
+                errores = v.ListaErrores()
+        End Select
+
+        Assert.Equal(esperados.Split(" "c), Codigos(errores))
+        Assert.Equal(1, validas.Rows.Count)
+    End Sub
+
+    ''' <summary>
+    ''' Mode 02: prepactado plus IGV equal to the total in cents, the send date kept apart from the
+    ''' period start date.
+    ''' </summary>
+    <Fact>
+    Public Sub UnaFacturaPrepactadaSumaEnCentimosYGuardaSuFechaDeEnvio()
+        Dim v As New ValidarFactura(Conexion, Carpeta)
+        Dim facturas As DataTable = v.ListaFactura(Archivo({Dfac("001-0001234", New Dictionary(Of Integer, String) From {
+            {12, "02"}, {14, "20261101"}, {15, "          0.10"}, {18, "          0.20"}, {19, "          0.30"}})}))
+
+        Assert.Equal(1, v.PValidaFactura)
+        Assert.Equal("20261201", facturas.Rows(0)("D_FEC_ENVIO"))
+    End Sub
+
+    <Fact>
+    Public Sub ConReferenciaElIgvEnBlancoCuentaComoCero()
+        Dim v As New ValidarFactura(Conexion, Carpeta)
+        v.ListaFactura(Archivo({Dfac("001-0001234", New Dictionary(Of Integer, String) From {
+            {18, ""}, {19, "        100.00"}, {20, "E"}, {21, "001-0000001"}})}))
+
+        Assert.Equal(1, v.PValidaFactura)
+    End Sub
+
     <Fact>
     Public Sub AdminErroresGuardaLosErroresDelLote()
         Dim e As New AdminErrores
