@@ -609,12 +609,13 @@ Public Class Inserta
                     validarEntradasZip(zip, sOutPath & "\Admin\" & sNombreArchDesCom)
                     zip.ExtractAll(sOutPath & "\Admin\" & sNombreArchDesCom)
                     zip.Dispose()
-                    ' DFAC, DATE, DFAR, DDIA and DSER are each required. A missing file records
-                    ' error "01" and marks the zip through setErrores, and writes a line to the
-                    ' lot log; the Admin copy stays for the checks that follow.
+                    ' DFAC, DATE, DFAR, DDIA and DSER are each required. A missing file deletes
+                    ' the Admin copy, records error "01" and marks the zip through setErrores, and
+                    ' writes a line to the lot log.
                     If existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DFAC_*.txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "dfac_*.txt") Then
                         bValidaDFAC = True
                     Else
+                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("01", "NO EXISTE TRAMA Factura (DFAC TXT).")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -623,6 +624,7 @@ Public Class Inserta
                     If existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DATE_*.txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "date_*.txt") Then
                         bValidaDATE = True
                     Else
+                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("01", "NO EXISTE TRAMA Detalle Factura (DATE TXT).")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -631,6 +633,7 @@ Public Class Inserta
                     If existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DFAR_*.txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "dfar_*.txt") Then
                         bValidaDFAR = True
                     Else
+                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("01", "NO EXISTE TRAMA Productos de Farmacia (DFAR TXT).")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -639,6 +642,7 @@ Public Class Inserta
                     If existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DDIA_*.txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "ddia_*.txt") Then
                         bValidaDDIA = True
                     Else
+                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("01", "NO EXISTE TRAMA Disgnosticos (DDIA TXT).")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -647,6 +651,7 @@ Public Class Inserta
                     If existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DSER_*.txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "dser_*.txt") Then
                         bValidaDSER = True
                     Else
+                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("01", "NO EXISTE TRAMA Servicios Proced. (DSER TXT).")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -667,6 +672,7 @@ Public Class Inserta
                     If bValidaDFAC = True And (existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DFAC_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "dfac_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt")) Then
                         bNombreDFAC = True
                     Else
+                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("02", "LA TRAMA Factura NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DFAC TXT)")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -676,6 +682,7 @@ Public Class Inserta
                     If bValidaDATE = True And existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DATE_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "date_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Then
                         bNombreDATE = True
                     Else
+                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("02", "LA TRAMA Detalle Factura NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DATE TXT)")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -685,6 +692,7 @@ Public Class Inserta
                     If bValidaDFAR = True And existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DFAR_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "dfar_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Then
                         bNombreDFAR = True
                     Else
+                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("02", "LA TRAMA Productos de farmacia NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DFAR TXT)")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -694,6 +702,7 @@ Public Class Inserta
                     If bValidaDDIA = True And existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DDIA_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "ddia_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Then
                         bNombreDDIA = True
                     Else
+                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("02", "LA TRAMA Diagnosticos NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DDIA TXT)")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -703,6 +712,7 @@ Public Class Inserta
                     If bValidaDSER = True And existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DSER_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "dser_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Then
                         bNombreDSER = True
                     Else
+                        Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                         Call err_global.EstructuraError("02", "LA TRAMA Servicios Proced. NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DSER TXT)")
                         TErrores = err_global.ListaErrores
                         Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
@@ -713,6 +723,7 @@ Public Class Inserta
                         If existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "DDEN_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Or existeArchivo(sOutPath & "\Admin\" & sNombreArchDesCom, "dden_" + sPoliza + "_" + sReclam + "_" + sAutori + "_" + sFactur + ".txt") Then
                             bNombreDDEN = True
                         Else
+                            Directory.Delete(sOutPath & "\Admin\" & sNombreArchDesCom, True)
                             Call err_global.EstructuraError("02", "LA TRAMA Servicios Odontologicos NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DDEN TXT)")
                             TErrores = err_global.ListaErrores
                             Call setErrores(TErrores, sNomArchZip, s_ruta_archivos_por_procesar, oInsertarDatos)
