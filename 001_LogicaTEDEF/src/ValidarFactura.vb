@@ -14,9 +14,9 @@ Public Class ValidarFactura
     Dim objIQS As ValidaDRALARIA
     Dim oLiq As Liquidaciones
     ''' <summary>
-    ''' ArrErr, ArrErrCampo and ArrErrDato are parallel lists. Each failing check called from b adds
-    ''' one entry to all three, so index i describes the same error in each, and b reads them that
-    ''' way.
+    ''' ArrErr, ArrErrCampo and ArrErrDato are parallel lists. Each failing check called from
+    ''' ValidarLineaFactura adds one entry to all three, so index i describes the same error in each,
+    ''' and ValidarLineaFactura reads them that way.
     ''' </summary>
     Dim ArrErr As New ArrayList
     Dim ArrErrCampo As New ArrayList
@@ -339,7 +339,7 @@ Public Class ValidarFactura
     ''' valid, 0 not) and to a row in TFactura or rows in TError. Line state lives in instance
     ''' members, so one instance handles one line at a time.
     ''' </summary>
-    Public Function b(ByVal Linea As String, ByVal iFila As Integer) As Boolean
+    Public Function ValidarLineaFactura(ByVal Linea As String, ByVal iFila As Integer) As Boolean
         Try
             Dim errorEstuct As Integer = 0
             Dim ValidaFact As Boolean = False
@@ -573,8 +573,9 @@ Public Class ValidarFactura
                     ' NroFila is the 1-based line number in the file and is passed on as iFila in
                     ' error rows.
                     NroFila = NroFila + 1
-                    ' The outcome of each line is read from PValidaFactura, which b sets.
-                    b(linea, NroFila)
+                    ' The outcome of each line is read from PValidaFactura, which
+                    ' ValidarLineaFactura sets.
+                    ValidarLineaFactura(linea, NroFila)
 
                     If PValidaFactura = 0 Then
                         ErrorGeneral = False
