@@ -407,8 +407,6 @@ Public Class Diagnosticos
             Dim i As Int32 = 0
             Dim rucf As String = ""
             Dim sedef As String = ""
-            Dim dr As DataRow = Nothing
-            Dim dato As String = ""
 
             ' Layout by position: 1-11 RUC, 12-16 sede, 17-18 payment document type, 19-29 payment
             ' document number, 30-34 attention number, 35-41 disease code, 42 diagnosis type, 43
@@ -512,8 +510,6 @@ Public Class Diagnosticos
     ''' TDiagnostico and TError live as long as the instance. Nothing here clears them, so rows pile
     ''' up across calls to ListaDiagnostico on the same object.
     ''' </summary>
-    Dim tTabla As New DataTable
-    Dim tErrores As New DataTable
     Dim TDiagnostico As New DataTable
     Dim TError As New DataTable
 
@@ -606,8 +602,6 @@ Public Class Diagnosticos
         Dim i As Int32 = 0
         Dim linetxt As String = ""
         Dim regestado As Boolean = True
-        Dim Liqtipo As Int32 = 1
-        Dim MiTexto As String = ""
         Dim contadorReg As Int32 = 0
 
         Try

@@ -1269,10 +1269,6 @@ Public Class InsertarDatos
 
     Public Function sp_getDatosVTIME(ByVal C_NRO_DOC_AUTORI_PRESTA As String) As String
         Dim salida_SP As String = ""
-        Dim l_branch As String = ""
-        Dim l_certif As String = "" ' Numero de la Certificacion
-        Dim l_policy As String = "" ' Numero de Poliza
-        Dim l_flag As String = "" ' Flag de Resultado (-1=INVALIDO)
 
         ' Each call appends to its own file, sp_getDatosVTIME.txt, under pathLog, not to
         ' InsertarDatos.txt.

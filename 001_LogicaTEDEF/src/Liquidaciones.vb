@@ -57,7 +57,7 @@ Public Class Liquidaciones
             db.AddInParameter(sql, "pNidusuario", DbType.String, xpNidusuario)
             db.AddInParameter(sql, "pVnombrearchivo", DbType.String, xpVnombrearchivo)
             db.AddOutParameter(sql, "xnum", DbType.Int32, xnum)
-            Dim i As Integer = db.ExecuteNonQuery(sql)
+            db.ExecuteNonQuery(sql)
             Return CInt(db.GetParameterValue(sql, "xnum"))
         Catch ex As Exception
             Throw ex
@@ -108,7 +108,7 @@ Public Class Liquidaciones
             db.AddInParameter(sql, "v_descripcion", DbType.String, v_descripcion)
             db.AddInParameter(sql, "v_carpeta", DbType.String, v_carpeta)
             db.AddOutParameter(sql, "v_salida", DbType.Int32, v_salida)
-            Dim i As Integer = db.ExecuteNonQuery(sql)
+            db.ExecuteNonQuery(sql)
             Return CInt(db.GetParameterValue(sql, "v_salida"))
         Catch ex As Exception
             Throw ex
@@ -122,7 +122,7 @@ Public Class Liquidaciones
             db.AddInParameter(sql, "pRUC", DbType.String, cRUC)
             db.AddInParameter(sql, "pID", DbType.Int64, Long.Parse(cSede))
             db.AddOutParameter(sql, "pResultado", DbType.Int16, 1)
-            Dim reader As Integer = db.ExecuteNonQuery(sql)
+            db.ExecuteNonQuery(sql)
             Dim Resultado As Integer = CInt(db.GetParameterValue(sql, "pResultado"))
 
             If Resultado = 1 Then
@@ -144,7 +144,7 @@ Public Class Liquidaciones
             db.AddInParameter(sql, "pRUC", DbType.String, s_RUC)
             db.AddInParameter(sql, "pID", DbType.Int64, Long.Parse(s_SEDE))
             db.AddOutParameter(sql, "pResultado", DbType.Int16, 1)
-            Dim reader As Integer = db.ExecuteNonQuery(sql)
+            db.ExecuteNonQuery(sql)
             Dim Resultado As Integer = CInt(db.GetParameterValue(sql, "pResultado"))
             If Resultado = 1 Then
                 Return True

@@ -503,7 +503,6 @@ Public Class ProductosFarmacia
             Dim xRetorno As Boolean = False
             Dim i As Integer = 0
             Dim v As String = ""
-            Dim p As Integer = Len(Valor.LastIndexOf(".")) - 1
 
             ' Points and spaces are skipped here so that padded amounts pass. The position of the
             ' point is checked separately below.
@@ -555,7 +554,6 @@ Public Class ProductosFarmacia
             Dim xRetorno As Boolean = False
             Dim i As Integer = 0
             Dim v As String = ""
-            Dim p As Integer = Len(Valor.LastIndexOf(".")) - 1
 
             For Each v In Valor.ToCharArray
                 If v = "." Then
@@ -602,7 +600,6 @@ Public Class ProductosFarmacia
             Dim xRetorno As Boolean = False
             Dim i As Integer = 0
             Dim v As String = ""
-            Dim p As Integer = Len(Valor.LastIndexOf(".")) - 1
             ' Unlike the other amount fields, a minus sign is allowed here, so a negative covered
             ' amount such as "       -12.50" passes.
             For Each v In Valor.ToCharArray
@@ -652,7 +649,6 @@ Public Class ProductosFarmacia
             Dim xRetorno As Boolean = False
             Dim i As Integer = 0
             Dim v As String = ""
-            Dim p As Integer = Len(Valor.LastIndexOf(".")) - 1
             If Not Trim(Valor) Is Nothing Or Not Trim(Valor) = " " Then
                 For Each v In Valor.ToCharArray
                     If Not v = "." Then
@@ -811,11 +807,9 @@ Public Class ProductosFarmacia
             ' covered 85-98, not covered 99-112, diagnosis 113-119, dispensing RUC 120-130, IGV
             ' flag 131. On a short line, Mid returns a shorter or empty string past the end.
             Dim SwErr As Integer = 0
-            Dim bEnc As Boolean = False
             Dim sRuc As String = ""
             Dim sSede As String = ""
             Dim i As Integer = 0
-            Dim rFactura As DataRow = Nothing
             Dim IdFactura As String = ""
 
             '15-07-2007

@@ -463,11 +463,8 @@ Public Class ServicioOdontologico
         Dim oWrite As System.IO.StreamWriter
         Try
             Dim i As Integer = 0
-            Dim bValido As Boolean = False
-            Dim iPos As Integer = 0
             Dim cRucEntidadFactura As String
             Dim cSedeFactura As String
-            Dim drdEntidad As DataRow = Nothing
 
             Dim val As String = ""
 
@@ -572,7 +569,6 @@ Public Class ServicioOdontologico
         Dim linea As String
         Dim result As Boolean = True
         Dim iTmp As Integer
-        Dim numero As Integer = 1
         odrr = Nothing
         iTmp = 0
         Try
@@ -629,7 +625,6 @@ Public Class ServicioOdontologico
     ''' </summary>
     Public Sub EstructuraProductos(ByVal c_nro_ruc_presta_servi As String, ByVal c_nro_sede_presta_servi As String, ByVal c_nro_tip_docpago As String, ByVal c_nro_doc_pago As String, ByVal c_nro_correla_aten As String, ByVal c_nro_correla_serproc_aten As String, ByVal c_cod_pieza_dent As String, ByVal c_cod_super_denta As String, ByVal c_nro_recep_eps As String, ByVal idFactura As String)
         Try
-            Dim iTempo As Integer
             Dim myRow As DataRow
 
             If TOdontologia.Columns.Count = 0 Then
@@ -672,7 +667,6 @@ Public Class ServicioOdontologico
     Public Sub EstructuraError(ByVal IDERROR As String, ByVal C_NRO_RUC_PRESTA_SERVI As String, ByVal C_NRO_SEDE_PRESTA_SERVI As String, ByVal C_NRO_TIP_DOCPAGO As String, ByVal IDFACTURA As String, ByVal FECHAREGISTRO As String,
                                ByVal DESCRIPCION As String, ByVal OBSERVACIONES As String, ByVal C_NRO_CORRE_PRESTA As Integer, ByVal C_NRO_CORRE_ATE As Integer, ByVal sLinea As String, ByVal n9Digitos As Integer, ByVal iFila As Integer, ByVal iCampo As Integer, ByVal sDato As String)
         Try
-            Dim iTempo As Integer
             Dim myRow As DataRow
 
             If TError.Columns.Count = 0 Then

@@ -348,14 +348,11 @@ Public Class ValidaInserta
     Public Function Insert(ByVal s_clinica As String, ByVal s_lote_zip As String, ByVal csInformix As String, ByVal s_ramo As String, ByVal s_seccion As String) As Boolean
         Dim bRes As Boolean
         Dim s_estado_procesado As Short
-        Dim res As Integer = 0
-        Dim vT As DataTable = Nothing
         Dim tHCE As DataTable
         Dim b_facturacion_TEDEF As Boolean = True
         Dim bContinuar As Boolean
 
         Dim rpta_tedef As String = ""
-        Dim s_prestamo_fac_procesandose As String = ""
         Dim nro_lote_ZIP As String = ""
         Dim rutaLote As String = ""
         Dim s_ruta_lote_zip As String
@@ -364,7 +361,6 @@ Public Class ValidaInserta
         Dim objLiq As Liquidaciones = Nothing
         Dim ObjInserta As InsertarDatos = Nothing
 
-        Dim vDatos As New DataTable
 
         ' The log lands inside pathLog whether or not it ends with a separator. The writer appends.
         Dim _sw As New IO.StreamWriter(IO.Path.Combine(pathLog, "ValidadorTEDEF.txt"), True)
@@ -418,7 +414,6 @@ Public Class ValidaInserta
                     _sw.WriteLine("Archivo Base: " & _file.Name)
 
                     Dim ttDTF As New DataTable
-                    Dim oAdminErrores As New AdminErrores
 
                     Dim n_prefijo, n_ruc, n_sede, n_lote As String
                     ' The zip name is read by fixed positions: characters 1-3 are the prefix, 5-15

@@ -342,11 +342,9 @@ Public Class ValidarFactura
     Public Function ValidarLineaFactura(ByVal Linea As String, ByVal iFila As Integer) As Boolean
         Try
             Dim errorEstuct As Integer = 0
-            Dim ValidaFact As Boolean = False
             Dim iGenerarError As Integer = 0
             Dim cRuc As String = ""
             Dim cSede As String = ""
-            Dim ThereisError As DataRow = Nothing
             Dim valor As String = ""
             Dim ModalidadPago As String = ""
             Dim DocRefIgv As String = ""
@@ -555,7 +553,6 @@ Public Class ValidarFactura
     ''' Errors are read through ListaErrores.
     ''' </summary>
     Public Function ListaFactura(ByVal ruta As String) As DataTable
-        Dim iFlo As Integer = 1
         Dim ErrorGeneral As Boolean = True
         Dim NroFila As Integer = 0
         Dim archivo As IO.StreamReader = Nothing
@@ -1116,8 +1113,6 @@ Public Class ValidarFactura
             Dim nCantidad As Integer = 0
             Dim Caracter As String = ""
 
-            Dim inicio As Integer = 0
-            inicio = (Len(Valor.LastIndexOf("."))) - 1
             If MecaPago = "02" Or MecaPago = "05" Then
                 Dim Cadena As Char() = Valor.ToCharArray()
                 For Each caracteres As Char In Cadena
@@ -1198,8 +1193,6 @@ Public Class ValidarFactura
             Dim errorLinea As Boolean = False
             Dim nCantidad As Integer = 0
             Dim Caracter As String = ""
-            Dim inicio As Integer = 0
-            inicio = (Len(Valor.LastIndexOf("."))) - 1
             Dim Cadena As Char() = Valor.ToCharArray()
             For Each caracteres As Char In Cadena
                 Caracter = caracteres
@@ -1254,8 +1247,6 @@ Public Class ValidarFactura
             Dim errorLinea As Boolean = False
             Dim nCantidad As Integer = 0
             Dim Caracter As String = ""
-            Dim inicio As Integer = 0
-            inicio = (Len(Valor.LastIndexOf("."))) - 1
             ' Only a reference type of "E" skips the IGV format check, and the stored IGV then
             ' becomes "0.00" whatever the file holds.
             If Not DocuRefe = "E" Then
@@ -1312,8 +1303,6 @@ Public Class ValidarFactura
             Dim errorLinea As Boolean = False
             Dim nCantidad As Integer = 0
             Dim Caracter As String = ""
-            Dim inicio As Integer = 0
-            inicio = (Len(Valor.LastIndexOf("."))) - 1
             Dim Cadena As Char() = Valor.ToCharArray()
             For Each caracteres As Char In Cadena
                 Caracter = caracteres

@@ -140,7 +140,6 @@ Partial Public Class CargarLoteFactura
         Dim s_ruta_lotes As String = Server.MapPath("~/Archivos_Tedef")
         Dim objTedef As New LogicaTEDEF.Liquidaciones(s_conn, s_ruta_log)
         Dim objTexto As DataTable
-        Dim nidlote As Integer = 1
         Dim archivoMovido As Boolean = False
         Dim archivoProcesado As Boolean = False
         Dim s_nombre_clinica, s_nombre_archivo, s_ruc, s_id_clinica, s_nro_lote As String
@@ -269,7 +268,6 @@ Partial Public Class CargarLoteFactura
         Dim s_ruta As String = Server.MapPath("~/Archivos_Tedef\")
         Dim sp_ins As LogicaTEDEF.InsertarDatos = Nothing
 
-        Dim dt As DataTable
         Dim s_seccion As String = ""
 
         Try
