@@ -497,13 +497,7 @@ Public Class Diagnosticos
     ''' in it. Before any error row is added it has no columns.
     ''' </summary>
     Public Function ListaErrores() As DataTable
-        Try
-            Dim Tabla As New DataTable
-            Tabla = TError
-            Return Tabla
-        Catch ex As Exception
-            Throw ex
-        End Try
+        Return TError
     End Function
 
     ''' <summary>

@@ -1163,10 +1163,10 @@ Public Class Inserta
                             End If
                             InsERR = New InsertarDatos(csOracle, csOracle_2, csOracleVTime, pathLog, s_ruta_lotes)
 
-                            InsERR.InsertaErrores(CType(Rerrores("c_nro_ruc_presta_servi"), String), CType(Rerrores("c_nro_sede_presta_servi"), String), CType(Rerrores("c_nro_tip_docpago"), String), CType(Rerrores("IDFACTURA"), String), CDate(Rerrores("FECHAREGISTRO")).ToShortDateString, CType(Rerrores("DESCRIPCION"), String), CType(Rerrores("OBSERVACIONES"), String), CType(sNomArchZip.Name.ToString, String), CInt(Rerrores("C_NRO_CORRE_PRESTA")), CInt(Rerrores("C_NRO_CORRE_ATE")), 2, 4, "")
+                            InsERR.InsertaErrores(CType(Rerrores("c_nro_ruc_presta_servi"), String), CType(Rerrores("c_nro_sede_presta_servi"), String), CType(Rerrores("c_nro_tip_docpago"), String), CType(Rerrores("IDFACTURA"), String), CDate(Rerrores("FECHAREGISTRO")).ToShortDateString, CType(Rerrores("DESCRIPCION"), String), CType(Rerrores("OBSERVACIONES"), String), sNomArchZip.Name, CInt(Rerrores("C_NRO_CORRE_PRESTA")), CInt(Rerrores("C_NRO_CORRE_ATE")), 2, 4, "")
                             InsERR = Nothing
 
-                            sw.WriteLine(Rerrores("IDFACTURA") & "  " & nk_corre_atencion & " " & CType(Now.Date.ToShortDateString, String) & " " & "ERR" & " " & Rerrores("OBSERVACIONES"))
+                            sw.WriteLine(Rerrores("IDFACTURA") & "  " & nk_corre_atencion & " " & Now.Date.ToShortDateString & " " & "ERR" & " " & Rerrores("OBSERVACIONES"))
                         Next
                         End Using
                         stream.Close()
@@ -1402,7 +1402,7 @@ Public Class Inserta
 
                 For Each Rerrores In tError.Rows()
                     s = sPoliza & " " & sReclam
-                    sw.WriteLine(Rerrores("IDERROR") & "  " & s & " " & CType(Now.Date.ToShortDateString, String) & " " & "ERR" & " " & Rerrores("DESCRIPCION"))
+                    sw.WriteLine(Rerrores("IDERROR") & "  " & s & " " & Now.Date.ToShortDateString & " " & "ERR" & " " & Rerrores("DESCRIPCION"))
                 Next
                 sw.Close()
                 stream.Close()

@@ -903,14 +903,7 @@ Public Class ProductosFarmacia
     ''' Returns the live error table, not a copy, so rows added later also appear in it.
     ''' </summary>
     Public Function ListaErrores() As DataTable
-        Try
-            Dim listatmp As New DataTable
-
-            listatmp = TError
-            Return listatmp
-        Catch ex As Exception
-            Throw ex
-        End Try
+        Return TError
     End Function
 
     ''' <summary>

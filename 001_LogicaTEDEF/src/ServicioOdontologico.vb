@@ -551,13 +551,7 @@ Public Class ServicioOdontologico
     ''' Returns the same TError instance, so changes by the caller show up in later calls.
     ''' </summary>
     Public Function ListaErrores() As DataTable
-        Try
-            Dim TErr As DataTable = New DataTable
-            TErr = TError
-            Return TErr
-        Catch ex As Exception
-            Throw ex
-        End Try
+        Return TError
     End Function
 
     ''' <summary>

@@ -481,7 +481,7 @@ Public Class ValidarFactura
             ' document number (11 + 5 + 2 + the number).
             If errorEstuct = 0 Then
                 'Sino ha Encontrado Error esta Correcta
-                EstructuraTabla(Pd_fec_envio, Pd_hora_envio, Pc_nro_tipo_lote, Pc_nro_lote, Pc_nro_entidad_financia, Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi, Pc_nro_tip_docpago, Pc_nro_doc_pago, Pc_tip_entida_factura, Pc_fec_emision, Pc_nro_mecapago, Pi_cant_servi_presta, Pc_fec_ini_peri_pacta, Pf_monto_prepactado, Pc_nro_tipomoneda, Pf_monto_neto, Pf_igv_monto, Pf_monto_total, Pc_nro_tipdoc_ref, Pc_nro_docref, Pc_ind_glob_docfac, Pc_fec_recep_transa, Pd_fec_recep_doc, Pc_nro_recep_eps.ToString(), Pc_cod_seps_enti_prestaservi.ToString, Pc_nro_ruc_presta_servi & Pc_nro_sede_presta_servi & Pc_nro_tip_docpago & Pc_nro_doc_pago)
+                EstructuraTabla(Pd_fec_envio, Pd_hora_envio, Pc_nro_tipo_lote, Pc_nro_lote, Pc_nro_entidad_financia, Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi, Pc_nro_tip_docpago, Pc_nro_doc_pago, Pc_tip_entida_factura, Pc_fec_emision, Pc_nro_mecapago, Pi_cant_servi_presta, Pc_fec_ini_peri_pacta, Pf_monto_prepactado, Pc_nro_tipomoneda, Pf_monto_neto, Pf_igv_monto, Pf_monto_total, Pc_nro_tipdoc_ref, Pc_nro_docref, Pc_ind_glob_docfac, Pc_fec_recep_transa, Pd_fec_recep_doc, Pc_nro_recep_eps, Pc_cod_seps_enti_prestaservi, Pc_nro_ruc_presta_servi & Pc_nro_sede_presta_servi & Pc_nro_tip_docpago & Pc_nro_doc_pago)
                 PValidaFactura = 1
             Else
                 ' One error row is written per entry in ArrErr. IDERROR in the row is the 1-based
@@ -536,17 +536,11 @@ Public Class ValidarFactura
     End Function
 
 
+    ''' <summary>
+    ''' Returns TError itself, not a copy, so the caller sees later additions.
+    ''' </summary>
     Public Function ListaErrores() As DataTable
-        Try
-            Dim TablaErrores As New DataTable
-            ' TablaErrores gets a reference to TError, not a copy, so the caller sees later
-            ' additions and its own changes show in TError.
-            TablaErrores = TError
-
-            Return TablaErrores
-        Catch ex As Exception
-            Throw ex
-        End Try
+        Return TError
     End Function
     ''' <summary>
     ''' Returns TFactura, the same table that still holds rows from earlier calls on this instance.
